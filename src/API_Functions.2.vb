@@ -144,7 +144,7 @@ Partial Module API_Functions
                             If units.Any Then
                                 Dim pureUnit = units.FirstOrDefault(Function(x) x.Descendants.First?.Value = "xbrli:pure")?.Attribute("id")?.Value
                                 Dim monetaryUnit = units.FirstOrDefault(Function(x) x.Descendants.First?.Value.Contains("iso4217"))?.Attribute("id")?.Value
-                                JSONFile.baseCurrency = units.FirstOrDefault(Function(x) x.Descendants.First?.Value = monetaryUnit).Descendants.FirstOrDefault(Function(x) x.Value?.Contains("iso4217") AndAlso x.Name.LocalName = "measure")?.Value
+                                JSONFile.baseCurrency = units.FirstOrDefault(Function(x) x.Attribute("id")?.Value = monetaryUnit).Descendants.FirstOrDefault(Function(x) x.Value?.Contains("iso4217") AndAlso x.Name.LocalName = "measure")?.Value
                                 JSONFile.decimalsInteger = xmlDoc.Descendants().FirstOrDefault(Function(x) x.Attribute("unitRef")?.Value = pureUnit)?.Attribute("decimals")?.Value
                                 JSONFile.decimalsMonetary = xmlDoc.Descendants().FirstOrDefault(Function(x) x.Attribute("unitRef")?.Value = monetaryUnit)?.Attribute("decimals")?.Value
                             End If

@@ -363,8 +363,8 @@ Partial Module API_Functions
                     For Each fact In lstFacts.GroupBy(Function(x) x.rowId)
                         For Each element In ids
                             Dim v As String
-                            If fact.Any(Function(n) "c" & n.value = element) Then
-                                v = """" & fact.First(Function(n) "c" & n.value = element).value & """"
+                            If fact.Any(Function(n) """c" & n.columnHeader & """" = element) Then
+                                v = """" & fact.First(Function(n) """c" & n.columnHeader & """" = element).value & """"
                             Else
                                 ' A column without a value still gets an empty quoted field, so
                                 ' every row has as many fields as the header.

@@ -51,6 +51,9 @@ Partial Module API_Functions
         Public columnHeader As String
         Public columnId As Long
         Public value As String
+        Public concept As String
+        Public context As String
+        Public dimensionname As String
     End Structure
 
     Structure TableIndex

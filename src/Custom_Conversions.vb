@@ -1185,4 +1185,51 @@ Module Custom_Conversions
         Return xdoc.ToString
     End Function
 
+    Structure XMLDataRange
+        Public RowRange As Excel.Range
+        Public ColumnRange As Excel.Range
+        Public ValueRange As Excel.Range
+    End Structure
+
+    Structure XMLdata
+        Public name As String
+        Public value As String
+        Public type As String
+        Public complextype As String
+    End Structure
+
+    ''' <summary>
+    ''' The JSON of a /DATA tag in the AIFM sheets: ;-separated column numbers of codes and data.
+    ''' </summary>
+    Structure Tagdata
+        Public codecolumn As String
+        Public datacolumn As String
+    End Structure
+
+    ''' <summary>
+    ''' The JSON of a /DATA or /DIM tag: Rows is the row-code column, Columns first:last, Props and
+    ''' Vals the property and value columns of a /DIM block.
+    ''' </summary>
+    Structure SchemaATag
+        Public Rows As Long
+        Public Columns As String
+        Public groupIds As Boolean
+        Public Props As Long
+        Public Vals As Long
+    End Structure
+
+    Structure SchemaASourceDataTables
+        Public tablename As String
+        Public currency As String
+        Public items As List(Of SchemaASourceDataItems)
+    End Structure
+
+    Structure SchemaASourceDataItems
+        Public country As String
+        Public groupid As String
+        Public columncode As String
+        Public rowcode As String
+        Public value As String
+    End Structure
+
 End Module

@@ -14,7 +14,7 @@ Partial Public Class Tools
     Private Sub btnFileReportTool_Click(sender As Object, e As RibbonControlEventArgs) Handles btnFileReportTool.Click
         ' Recalculates the active sheet first so its formula results are current when the report
         ' opens.
-        ActiveSheet.Calculate()
+        Globals.ThisAddIn.Application.ActiveSheet.Calculate()
         Forms.UnmappedFileReportDialog.Show()
     End Sub
 
@@ -23,7 +23,7 @@ Partial Public Class Tools
     End Sub
 
     Private Sub BtnFormSettings_Click(sender As Object, e As RibbonControlEventArgs) Handles btnFormSettings.Click
-        FormSettings.ShowDialog()
+        My.Forms.ProxySettings.ShowDialog()
     End Sub
 
     Private Sub btnFormulaGenerator_Click(sender As Object, e As RibbonControlEventArgs) Handles btnFormulaGenerator.Click
@@ -40,7 +40,7 @@ Partial Public Class Tools
            MessageBox.Show("An existing connection is already in progress. Are you sure you would like to RESET your current connection?", "Create New Connection", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.Yes Then
             ' Reached when no client exists or the user answers Yes; answering No leaves the
             ' current client untouched.
-            PortModeling_Login.Show()
+            Login.Show()
         End If
     End Sub
 

@@ -63,12 +63,22 @@ Partial Class Tools
         Me.Manual = Me.Factory.CreateRibbonButton()
         Me.versionlabel = Me.Factory.CreateRibbonGroup()
         Me.AppLabel = Me.Factory.CreateRibbonLabel()
+        Me.Tools2 = Me.Factory.CreateRibbonGroup()
+        Me.btnAbout = Me.Factory.CreateRibbonButton()
+        Me.btnFileReportTool = Me.Factory.CreateRibbonButton()
+        Me.btnForeignImport = Me.Factory.CreateRibbonButton()
+        Me.btnFormSettings = Me.Factory.CreateRibbonButton()
+        Me.btnFormulaGenerator = Me.Factory.CreateRibbonButton()
+        Me.btnHistoryInventory = Me.Factory.CreateRibbonButton()
+        Me.btnAPILogin = Me.Factory.CreateRibbonButton()
+        Me.btnAPILogout = Me.Factory.CreateRibbonButton()
         Me.DorneLor.SuspendLayout()
         Me.General.SuspendLayout()
         Me.Solvency.SuspendLayout()
         Me.Edit.SuspendLayout()
         Me.Settings.SuspendLayout()
         Me.versionlabel.SuspendLayout()
+        Me.Tools2.SuspendLayout()
         Me.SuspendLayout()
         '
         'DorneLor
@@ -77,6 +87,7 @@ Partial Class Tools
         Me.DorneLor.Groups.Add(Me.Solvency)
         Me.DorneLor.Groups.Add(Me.Edit)
         Me.DorneLor.Groups.Add(Me.Settings)
+        Me.DorneLor.Groups.Add(Me.Tools2)
         Me.DorneLor.Groups.Add(Me.versionlabel)
         Me.DorneLor.Label = "DorneLor Conversion Tools"
         Me.DorneLor.Name = "DorneLor"
@@ -234,6 +245,75 @@ Partial Class Tools
         Me.Manual.OfficeImageId = "Help"
         Me.Manual.ShowImage = True
         '
+        'Tools2
+        '
+        Me.Tools2.Items.Add(Me.btnAbout)
+        Me.Tools2.Items.Add(Me.btnFileReportTool)
+        Me.Tools2.Items.Add(Me.btnForeignImport)
+        Me.Tools2.Items.Add(Me.btnFormSettings)
+        Me.Tools2.Items.Add(Me.btnFormulaGenerator)
+        Me.Tools2.Items.Add(Me.btnHistoryInventory)
+        Me.Tools2.Items.Add(Me.btnAPILogin)
+        Me.Tools2.Items.Add(Me.btnAPILogout)
+        Me.Tools2.Label = "Tools"
+        Me.Tools2.Name = "Tools2"
+        '
+        'btnAbout
+        '
+        Me.btnAbout.Label = "About"
+        Me.btnAbout.Name = "btnAbout"
+        Me.btnAbout.OfficeImageId = "Info"
+        Me.btnAbout.ShowImage = True
+        '
+        'btnFileReportTool
+        '
+        Me.btnFileReportTool.Label = "File Report Tool"
+        Me.btnFileReportTool.Name = "btnFileReportTool"
+        Me.btnFileReportTool.OfficeImageId = "FileDocumentInspect"
+        Me.btnFileReportTool.ShowImage = True
+        '
+        'btnForeignImport
+        '
+        Me.btnForeignImport.Label = "Foreign Import"
+        Me.btnForeignImport.Name = "btnForeignImport"
+        Me.btnForeignImport.OfficeImageId = "ImportTextFile"
+        Me.btnForeignImport.ShowImage = True
+        '
+        'btnFormSettings
+        '
+        Me.btnFormSettings.Label = "Settings"
+        Me.btnFormSettings.Name = "btnFormSettings"
+        Me.btnFormSettings.OfficeImageId = "ControlProperties"
+        Me.btnFormSettings.ShowImage = True
+        '
+        'btnFormulaGenerator
+        '
+        Me.btnFormulaGenerator.Label = "Formula Generator"
+        Me.btnFormulaGenerator.Name = "btnFormulaGenerator"
+        Me.btnFormulaGenerator.OfficeImageId = "FunctionWizard"
+        Me.btnFormulaGenerator.ShowImage = True
+        '
+        'btnHistoryInventory
+        '
+        Me.btnHistoryInventory.Label = "History Inventory"
+        Me.btnHistoryInventory.Name = "btnHistoryInventory"
+        Me.btnHistoryInventory.OfficeImageId = "ReviewShowMarkup"
+        Me.btnHistoryInventory.ShowImage = True
+        '
+        'btnAPILogin
+        '
+        Me.btnAPILogin.Label = "API Login"
+        Me.btnAPILogin.Name = "btnAPILogin"
+        Me.btnAPILogin.OfficeImageId = "SignatureShow"
+        Me.btnAPILogin.ShowImage = True
+        '
+        'btnAPILogout
+        '
+        Me.btnAPILogout.Label = "API Logout"
+        Me.btnAPILogout.Name = "btnAPILogout"
+        Me.btnAPILogout.OfficeImageId = "SignatureShow"
+        Me.btnAPILogout.ShowImage = True
+        '
         'versionlabel
         '
         Me.versionlabel.Items.Add(Me.AppLabel)
@@ -259,6 +339,8 @@ Partial Class Tools
         Me.Edit.PerformLayout()
         Me.Settings.ResumeLayout(False)
         Me.Settings.PerformLayout()
+        Me.Tools2.ResumeLayout(False)
+        Me.Tools2.PerformLayout()
         Me.versionlabel.ResumeLayout(False)
         Me.versionlabel.PerformLayout()
         Me.ResumeLayout(False)
@@ -286,4 +368,13 @@ Partial Class Tools
     Friend WithEvents XMLExport As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents TXTImport As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents XbrlCSVConvert As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents Tools2 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents btnAbout As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents btnFileReportTool As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents btnForeignImport As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents btnFormSettings As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents btnFormulaGenerator As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents btnHistoryInventory As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents btnAPILogin As Microsoft.Office.Tools.Ribbon.RibbonButton
+    Friend WithEvents btnAPILogout As Microsoft.Office.Tools.Ribbon.RibbonButton
 End Class

@@ -71,10 +71,6 @@ L0:
 L0:
     End Sub
 
-    Private Sub CreateHashCode_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs)
-        Hcgeneration.Createhc("", Nothing)
-    End Sub
-
     Private Sub AuditXBRL_Click(ByVal sender As Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles AuditXBRL.Click
         Dim FDialog As New OpenFileDialog
         With FDialog

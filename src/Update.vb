@@ -6,7 +6,11 @@ Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop.Excel
 
 Module Update
-    Public link As String = "https://www.dornelor.com/downloads/dornelorconversiontools/"
+    ''' <summary>
+    ''' The download site's base address is a setting, so the add-in can be pointed at another site.
+    ''' </summary>
+    Public DownloadSite As String = GetSetting("PPTools", "ProxySettings", "DownloadSite", "https://www.dornelor.com")
+    Public link As String = DownloadSite & "/downloads/dornelorconversiontools/"
     Public AddinName As String = "DorneLor_Conversion_Tools"
     Public oxlApp As Microsoft.Office.Interop.Excel.Application = Globals.ThisAddIn.Application
 
@@ -51,7 +55,7 @@ Module Update
             FileVersion = xltBk.Sheets("General data").range("rVersion").value()
 
             Dim XMLManager As New System.Xml.XmlDocument
-            XMLManager.Load("https://www.dornelor.com/downloads/templates/versionmanager.xml")
+            XMLManager.Load(DownloadSite & "/downloads/templates/versionmanager.xml")
             Try
                 updateVersion = XMLManager.SelectSingleNode("//file[@taxonomy='" & Taxonomy & "']").InnerText
                 updateLink = XMLManager.SelectSingleNode("//file[@taxonomy='" & Taxonomy & "']").Attributes("href").Value
