@@ -184,7 +184,7 @@ Partial Module API_Functions
                 htmlReport = ChangeHTMLString(htmlReport, Errortext)
                 ' The report is written beside the package, so "C:\R\Q1.zip" gives "C:\R\Q1.htm".
                 System.IO.File.WriteAllText(Replace(Replace(saveFile, ".zip", ".htm"), ".xml", ".htm"), htmlReport)
-                System.Diagnostics.Process.Start(Replace(Replace(saveFile, ".zip", ".htm"), ".xml", ".htm"))
+                Desktop.Open(Replace(Replace(saveFile, ".zip", ".htm"), ".xml", ".htm"))
             End If
 
             ' Dir returns "" when the file is missing, so the copy is deleted only if it exists.

@@ -175,7 +175,7 @@ Partial Module API_Functions
                 ' matching the name used for uploads.
                 .SaveToFile(filename & ".html", 2) 'Overwrite existing files
             End With
-            Process.Start(filename & ".html")
+            Desktop.Open(filename & ".html")
 
         Finally
             app.StatusBar = ""

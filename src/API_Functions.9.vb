@@ -80,7 +80,7 @@ Partial Module API_Functions
             Dim htmlReport As String = ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result
             Dim htmlFile As String = Replace(Replace(saveFile, ".xbrl", ".htm"), ".xml", ".htm")
             File.WriteAllText(htmlFile, ChangeHTMLString(htmlReport, Errortext))
-            Process.Start(htmlFile)
+            Desktop.Open(htmlFile)
         Finally
             If Dir(XBRLExcelfile) <> "" Then Kill(XBRLExcelfile)
             ExcelApp.StatusBar = ""

@@ -166,7 +166,7 @@ L0:
 
         Dim url As String = "https://www.vendor.example/downloads/manuals/Conversion%20Tools%20Manual.pdf"
 
-        Process.Start(url)
+        Desktop.Open(url)
 
 
     End Sub

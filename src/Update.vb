@@ -30,7 +30,7 @@ Module Update
                 If responseValue = vbYes Then
                     If File.Exists(Path.GetTempPath & AddinName & ".msi") Then File.Delete(Path.GetTempPath & AddinName & ".msi")
                     webClient.DownloadFile(link & AddinName & ".msi", Path.GetTempPath & AddinName & ".msi")
-                    System.Diagnostics.Process.Start(Path.GetTempPath & AddinName & ".msi")
+                    Desktop.Open(Path.GetTempPath & AddinName & ".msi")
                     MsgBox("Please restart Excel to complete the update")
                 End If
             End If

@@ -1,0 +1,13 @@
+''' <summary>
+''' Hands a file or an address to the desktop to open, as the shell does on Windows. Mono's shell
+''' execute on Linux runs only programs, so there the request goes to the desktop's xdg-open.
+''' </summary>
+Module Desktop
+    Public Sub Open(target As String)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            Process.Start("xdg-open", """" & target & """")
+        Else
+            Process.Start(target)
+        End If
+    End Sub
+End Module
