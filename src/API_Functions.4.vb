@@ -55,12 +55,13 @@ Partial Module API_Functions
                         If xbrlData.tables.FindAll(Function(x) x.tableName = tableName).Count > 0 Then
                             tbl = xbrlData.tables.Find(Function(x) x.tableName = tableName)
                             Try
-                                ' Find returns Nothing on no match, so .value throws and the
-                                ' lookup falls back to concept and context alone, then to 0.
-                                vl = tbl.items.Find(Function(x) x.concept = form AndAlso x.context = ctx AndAlso x.dimensionname = dim1).value
+                                ' First throws on no match (Find would give an empty Fact, as Fact
+                                ' is a Structure), so the lookup falls back to concept and context
+                                ' alone, then to 0.
+                                vl = tbl.items.First(Function(x) x.concept = form AndAlso x.context = ctx AndAlso x.dimensionname = dim1).value
                             Catch
                                 Try
-                                    vl = tbl.items.Find(Function(x) x.concept = form AndAlso x.context = ctx).value
+                                    vl = tbl.items.First(Function(x) x.concept = form AndAlso x.context = ctx).value
                                 Catch
                                     vl = 0
                                 End Try

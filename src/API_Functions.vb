@@ -159,7 +159,7 @@ Partial Module API_Functions
         End Try
         If xErrorSheet Is Nothing Then
             Try
-                xErrorSheet = twb.Worksheets.Add(, twb.Sheets(twb.Worksheets.Count))
+                xErrorSheet = wb.Worksheets.Add(, wb.Sheets(wb.Worksheets.Count))
                 xErrorSheet.Name = "XBRL errors"
                 xErrorSheet.Cells(1, 1).value = "Timestamp"
                 xErrorSheet.Cells(1, 2).value = "Validation message"

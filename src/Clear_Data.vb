@@ -184,12 +184,12 @@ err_:
                         Do While Left(tempr_1.Offset(T, 0).Value, 2) <> "//" And Left(tempr_1.Offset(T, 0).Value, 2) <> "!!"
                             T = T + 1
                         Loop
-                        r = ws.Range(ws.Cells(rangecounter, templel_1), ws.Cells(rangecounter + T, templel_1))
+                        r = ws.Range(ws.Cells(tempr_1.Row, templel_1), ws.Cells(tempr_1.Row + T, templel_1))
                         r.ClearContents()
                         rangecounter = rangecounter + T
                     ElseIf (Left(tempr_1.Value, 2) = "//" Or Left(tempr_1.Value, 2) = "!!") And InStr(1, tempr_1.Value, "table {", CompareMethod.Text) > 0 Then
                         templel_1 = CInt(Split(Split(tempr_1.Value, "{")(1), "}")(0))
-                        r = ws.Cells(rangecounter, templel_1)
+                        r = ws.Cells(tempr_1.Row, templel_1)
                         r.MergeArea.ClearContents()
                     End If
                 Next

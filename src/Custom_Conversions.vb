@@ -407,7 +407,7 @@ Module Custom_Conversions
                     For colcode As Long = firstcolcode To lastcolcode
                         ' A cell is written only when its row code, column code and value are all
                         ' filled and the value is not 0.
-                        If ws.Cells(rowcode, datarows).value <> "" And ws.Cells(startrowcode, colcode).value <> "" And ws.Cells(rowcode, colcode).value <> "" And ws.Cells(rowcode, colcode).value <> "0" Then
+                        If CStr(ws.Cells(rowcode, datarows).value) <> "" And CStr(ws.Cells(startrowcode, colcode).value) <> "" And CStr(ws.Cells(rowcode, colcode).value) <> "" And CStr(ws.Cells(rowcode, colcode).value) <> "0" Then
                             Dim itemnode As Xml.XmlNode = CreateItem(ws.Cells(rowcode, datarows).value, ws.Cells(startrowcode, colcode).value, ws.Cells(rowcode, colcode).NumberFormat, xmldoc, ws.Cells(rowcode, colcode).value, groupIds)
                             dataform.AppendChild(itemnode)
                         End If
@@ -459,7 +459,7 @@ Module Custom_Conversions
                         dimnode.Value = "nihil"
                         dataform.Attributes.Append(dimnode)
                     End If
-                ElseIf ws.Cells(rowid, dimpropcol).value <> "" And ws.Cells(rowid, dimvalcol).value <> "" Then
+                ElseIf CStr(ws.Cells(rowid, dimpropcol).value) <> "" And CStr(ws.Cells(rowid, dimvalcol).value) <> "" Then
                     Dim dimnode As Xml.XmlNode = xmldoc.CreateNode(Xml.XmlNodeType.Element, "Dim", "http://www.onegate.eu/2010-01-01")
                     Dim dimatt As Xml.XmlAttribute = xmldoc.CreateAttribute("prop")
                     dimatt.Value = ws.Cells(rowid, dimpropcol).value
@@ -616,6 +616,7 @@ Module Custom_Conversions
                     })
                 End If
             Loop
+            filereader.Close()
 
             Dim counterperrun As Long = 0
 
@@ -652,7 +653,7 @@ Module Custom_Conversions
                                         ' the row above is CBRK 5. It also matches when the row
                                         ' above is CBRK 2 and the currency is AA followed by the
                                         ' value, for example AAEUR for a CUR value of EUR.
-                                        If xlsheet.Cells(i, dimpropcol).value = "CUR" And ((xlsheet.Cells(i, dimvalcol).value = t.currency And xlsheet.Cells(i - 1, dimpropcol).value = "CBRK" And xlsheet.Cells(i - 1, dimvalcol).value = "5") Or (xlsheet.Cells(i - 1, dimpropcol).value = "CBRK" And xlsheet.Cells(i - 1, dimvalcol).value = "2" And t.currency = "AA" & xlsheet.Cells(i, dimvalcol).value)) Then
+                                        If xlsheet.Cells(i, dimpropcol).value = "CUR" And ((CStr(xlsheet.Cells(i, dimvalcol).value) = t.currency And xlsheet.Cells(i - 1, dimpropcol).value = "CBRK" And CStr(xlsheet.Cells(i - 1, dimvalcol).value) = "5") Or (xlsheet.Cells(i - 1, dimpropcol).value = "CBRK" And CStr(xlsheet.Cells(i - 1, dimvalcol).value) = "2" And t.currency = "AA" & xlsheet.Cells(i, dimvalcol).value)) Then
                                             foundCurrency = True
                                             Exit Do
                                         End If

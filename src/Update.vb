@@ -25,6 +25,7 @@ Module Update
             Dim result As String = ""
             Dim reader As StreamReader = New StreamReader(webClient.OpenRead(url))
             result = reader.ReadToEnd()
+            reader.Close()
             If result <> xtentVersion Then
                 Dim responseValue As MsgBoxResult = MsgBox("There is an update available (" & xtentVersion & " -> " & result & ". Do you want to update your Add-In?", vbYesNo)
                 If responseValue = vbYes Then
