@@ -23,7 +23,7 @@ Public Class AddIn
 
     Public Sub New()
         ' Environ("temp") as Windows sets it.
-        Environment.SetEnvironmentVariable("temp", Folder)
+        Environment.SetEnvironmentVariable("temp", Directory.CreateDirectory(Path.Combine(Folder, "temp")).FullName)
         Dim free As New TcpListener(IPAddress.Loopback, 0)
         free.Start()
         Dim port = CType(free.LocalEndpoint, IPEndPoint).Port

@@ -22,6 +22,9 @@ Public NotInheritable Class Dialogs
         Dim ignored As String = Nothing
         Do While Seen.TryDequeue(ignored)
         Loop
+        Dim unused As Action(Of Form) = Nothing
+        Do While answers.TryDequeue(unused)
+        Loop
         For Each s In steps
             answers.Enqueue(s)
         Next
