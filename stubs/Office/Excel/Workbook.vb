@@ -102,23 +102,23 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         ''' <summary>
-        ''' Writes the workbook with its formula results. ClosedXML accepts only the .xlsx/.xlsm/.xltx/.xltm
-        ''' extensions, so any other name (e.g. "x.xlsx-old") is written through a stream.
+        ''' Writes the workbook with its formula results, always through a stream: ClosedXML accepts
+        ''' only the .xlsx/.xlsm extensions as file names, and a file it saved to becomes its source,
+        ''' which a copy (SaveCopyAs) must not.
         ''' </summary>
         Private Sub WriteTo(file As String)
-            Dim known = {".xlsx", ".xlsm", ".xltx", ".xltm"}.Contains(System.IO.Path.GetExtension(file).ToLowerInvariant())
             ' The stream stays open: ClosedXML reads what it last wrote again on the next save.
             Dim ms As New MemoryStream()
             For Each evaluate In {True, False}
                 Try
                     Dim options As New SaveOptions With {.EvaluateFormulasBeforeSaving = evaluate}
-                    If known Then XL.SaveAs(file, options) Else XL.SaveAs(ms, options)
+                    XL.SaveAs(ms, options)
                     Exit For
                 Catch When evaluate
                     ms = New MemoryStream()
                 End Try
             Next
-            System.IO.File.WriteAllBytes(file, WithResults(If(known, System.IO.File.ReadAllBytes(file), ms.ToArray())))
+            System.IO.File.WriteAllBytes(file, WithResults(ms.ToArray()))
         End Sub
 
         ''' <summary>
