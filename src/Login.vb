@@ -10,4 +10,8 @@ Public Class Login
         Globals.ThisAddIn.APIClient = New System.Net.Http.HttpClient()
         Me.Close()
     End Sub
+
+    Private Sub CancelLoginButton_Click(sender As Object, e As EventArgs) Handles CancelLoginButton.Click
+        Me.Close()
+    End Sub
 End Class

@@ -78,10 +78,10 @@ Public Class ApiTests
         Loop
     End Sub
 
-    ''' <summary>Whether the desktop's opener (run without waiting) was handed the file; paths may be built with "\".</summary>
+    ''' <summary>Whether the desktop's opener (run without waiting) was handed the file.</summary>
     Private Function Opened(fileName As String) As Boolean
         Dim limit = Now.AddSeconds(10)
-        Do Until addIn.Opened().Replace("\", "/").Contains(fileName)
+        Do Until addIn.Opened().Contains(fileName)
             If Now > limit Then Return False
             Threading.Thread.Sleep(100)
         Loop
@@ -366,5 +366,6 @@ Public Class ApiTests
         Assert.Equal(ids, statuses.Select(Function(s) s.Element("xbrlid").Value).OrderBy(Function(i) i))
         Assert.All(statuses, Sub(s) Assert.Equal({"timestamp", "omschrijving", "gebruiker", "xbrlid"}, s.Elements().Select(Function(e) e.Name.LocalName)))
         Assert.All(statuses, Sub(s) Assert.Equal("Geupload - Valide", s.Element("omschrijving").Value))
+        Assert.All(statuses, Sub(s) Assert.Equal(Environment.GetEnvironmentVariable("USERNAME"), s.Element("gebruiker").Value))
     End Sub
 End Class

@@ -39,10 +39,18 @@ Public Class ToolsTests
     End Sub
 
     <Fact>
-    Public Sub LoginStoresTheAccountAndLogoutEndsTheConnection()
+    Public Sub LoginStoresTheAccountOnOKAndLogoutEndsTheConnection()
         Globals.ThisAddIn.APIClient = Nothing
         addIn.Ribbon.btnAPILogin.PerformClick()
         Dim login = Application.OpenForms.OfType(Of Login)().Single()
+        login.UsernameBox.Text = "someone"
+        login.CancelLoginButton.PerformClick()
+        Assert.Empty(Application.OpenForms.OfType(Of Login)())
+        Assert.Equal(AddIn.User, GetSetting("PPTools", "Creds", "Username"))
+        Assert.Null(Globals.ThisAddIn.APIClient)
+
+        addIn.Ribbon.btnAPILogin.PerformClick()
+        login = Application.OpenForms.OfType(Of Login)().Single()
         login.UsernameBox.Text = "someone"
         login.PasswordBox.Text = "secret"
         login.OKButton.PerformClick()
