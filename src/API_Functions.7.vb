@@ -13,7 +13,7 @@ Partial Module API_Functions
         For Each fact_i In fact.GroupBy(Function(lam) lam.rowHeader).Select(Function(lam) lam.First).ToList 'Bepalen overeenkomstige (niet-lege) rijen
             Dim factList = fact.FindAll(Function(item) item.rowHeader = fact_i.rowHeader) 'Extra tabelrijen op rijen met meerdere waarden voor eenzelfde rijheader; max(aantal dubbele rijen voor eenzelfde headeritem (te vinden via rowId))
             ' A header with n distinct rowIds needs n - 1 extra rows. A single rowId gives 0.
-            rowCount = Math.Max(rowCount, factList.GroupBy(Function(lam) lam.rowId).Count()) - 1
+            rowCount = Math.Max(rowCount, factList.GroupBy(Function(lam) lam.rowId).Count() - 1)
             If rowCount > 0 And tableRange.rowRange IsNot Nothing Then 'Aanpassen van het aantal rijen om uniforme blokken te bewaren
                 ' Rows that already carry this header count toward the block. Example: 3 rowIds
                 ' with the header already present twice gives 2 - 2 + 1 = 1 new row.
@@ -45,7 +45,7 @@ Partial Module API_Functions
         Dim columnHeaderFacts = fact.GroupBy(Function(lam) lam.columnHeader).Select(Function(lam) lam.First).ToList
         For Each fact_i In columnHeaderFacts
             Dim factList = fact.FindAll(Function(item) item.columnHeader = fact_i.columnHeader) 'Extra tabelkolommen op kolommen met meerdere waarden voor eenzelfde kolomheader; max(aantal dubbele kolommen voor eenzelfde headeritem (te vinden via columnId))
-            columnCount = Math.Max(columnCount, factList.GroupBy(Function(lam) lam.columnId).Count()) - 1
+            columnCount = Math.Max(columnCount, factList.GroupBy(Function(lam) lam.columnId).Count() - 1)
             If columnCount > 0 Then 'Aanpassen van het aantal kolommen om uniforme blokken te behouden.
                 columnCount = columnCount - tableRange.valueRange.Application.WorksheetFunction.CountIf(tableRange.columnRange, fact_i.columnHeader) + 1
                 newColumns = True
@@ -56,6 +56,8 @@ Partial Module API_Functions
             For Each fact_i In columnHeaderFacts
                 Dim factList = fact.FindAll(Function(item) item.columnHeader = fact_i.columnHeader)
                 columnsToAdd = factList.GroupBy(Function(lam) lam.columnId).Count() - 1
+                ' A header with a single columnId needs no column; AddColumns would insert two.
+                If columnsToAdd = 0 Then Continue For
 
                 If GlobalVariables.FileKind = "SII" Then
                     ' Match returns a 1-based position, which fits the 1-based indexing of

@@ -2,11 +2,14 @@ Imports Excel = Microsoft.Office.Interop.Excel
 
 Module Clear_Data
     ''' <summary>
-    ''' oxlApp and twb are read once, when the module is first used, so later calls work on the
-    ''' workbook that was active then.
+    ''' oxlApp is read once, when the module is first used; twb is the workbook active at each call.
     ''' </summary>
     Public oxlApp As Excel.Application = Globals.ThisAddIn.Application
-    Public twb As Excel.Workbook = oxlApp.ActiveWorkbook
+    Public ReadOnly Property twb As Excel.Workbook
+        Get
+            Return oxlApp.ActiveWorkbook
+        End Get
+    End Property
 
     ''' <summary>
     ''' When msg is True the user must answer Yes before anything changes; when False the file is
@@ -64,7 +67,7 @@ Module Clear_Data
                         If r Is Nothing Then
                             r = s.UsedRange.Find("!!", , Excel.XlFindLookIn.xlValues)
                         End If
-                        On Error GoTo 0
+                        On Error GoTo err_
                         If Not r Is Nothing Then
                             ClearSheet(s)
                             ' Switching updating on and off lets Excel redraw once after each
@@ -89,6 +92,7 @@ err_:
         If GlobalVariables.FileKind = "SII" Then
             HideTags()
         End If
+        PB.Hide()
         MsgBox(Err.Description)
         Err.Clear()
         oxlApp.ScreenUpdating = True
@@ -119,7 +123,7 @@ err_:
             If r Is Nothing Then
                 r = ws.UsedRange.Columns(tel).Find("!!", , Excel.XlFindLookIn.xlValues)
             End If
-            On Error GoTo 0
+            On Error GoTo err_
             If Not r Is Nothing Then
                 For rangecounter = 1 To ws.UsedRange.Rows.Count
                     tempr_1 = ws.UsedRange.Cells(rangecounter, tel)
@@ -138,7 +142,7 @@ err_:
                             On Error Resume Next
                             ' With markers in rows 5 and 10 and columns {3} to {7}, this is C6:G9.
                             r = ws.Range(ws.Cells(tempr_1.Row + 1, templel_1), ws.Cells(tempr_1.Offset(T, 0).Row - 1, templc_1))
-                            On Error GoTo 0
+                            On Error GoTo err_
                             If Not r Is Nothing Then
                                 ' Rows 7 to 9 are deleted and row 6 is emptied, so one blank input
                                 ' row stays.

@@ -189,8 +189,7 @@ Module Custom_Conversions
                 ' added.
                 Return xmldoc.LastChild
             End If
-        End If
-        Do While childnode.LocalName <> "complexType"
+        End If        Do While childnode.LocalName <> "complexType"
             childnode = childnode.ParentNode
         Loop
         ' A named complexType leads to the first element whose type refers to it; an anonymous one
@@ -590,6 +589,8 @@ Module Custom_Conversions
             Do While (filereader.Peek() <> -1)
                 linecount += 1
                 data = Split(filereader.ReadLine(), ",")
+                ' A blank or short line holds no data item and is skipped.
+                If UBound(data) < 6 Then Continue Do
 
                 ' Lines are grouped by table and currency in first-seen order, and items keep file
                 ' order.
@@ -774,7 +775,7 @@ Module Custom_Conversions
                                             rng.ClearContents()
                                         End If
                                     Next
-                                    datacell.Formula = Replace(datacell.Formula, ":" & tablerange.ColumnRange.Cells(1, tablerange.ColumnRange.Count).column, ":" & tablerange.ColumnRange.Cells(1, tablerange.ColumnRange.Count).column + tablerange.ColumnRange.Count)
+                                    datacell.Formula = Replace(datacell.Formula, ":" & tablerange.ColumnRange.Cells(1, tablerange.ColumnRange.Count).column, ":" & tablerange.ColumnRange.Cells(1, tablerange.ColumnRange.Count).column + 1)
 
                                     ' The tag cell is a formula that builds its own text. Its
                                     ' COLUMN() reference is moved from the old last header column

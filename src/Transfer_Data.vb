@@ -19,6 +19,7 @@ Module Transfer_Data
         '   the correct function
 
         On Error GoTo Finally1
+        Dim wb As Excel.Workbook = Nothing
 
         'Pops up a message to check is the user is sure to continue
         If MsgBox("Are you sure you want to load new data? Imported tables will overwrite prefilled data.", vbYesNo) = vbYes Then
@@ -43,7 +44,7 @@ Module Transfer_Data
             ' Events are off only for the Open, so the source workbook's own open handlers don't
             ' run.
             oxlApp.EnableEvents = False
-            Dim wb As Excel.Workbook = oxlApp.Workbooks.Open(fn)
+            wb = oxlApp.Workbooks.Open(fn)
             oxlApp.EnableEvents = True
 
 
@@ -62,6 +63,7 @@ Module Transfer_Data
             ' Closing without saving discards the unprotecting, the tag moves and the unhidden
             ' columns made to the source file while reading it.
             wb.Close(False)
+            wb = Nothing
 
             'Sets focus on the general data sheet
             twb.Sheets("General data").Activate
@@ -72,7 +74,14 @@ Module Transfer_Data
 
         End If
 Finally1:
-
+        ' An error lands here too: Excel is given back its events and screen, the source workbook
+        ' is closed and the error is shown.
+        oxlApp.EnableEvents = True
+        oxlApp.ScreenUpdating = True
+        If Err.Number <> 0 Then
+            If wb IsNot Nothing Then wb.Close(False)
+            MsgBox(Err.Description)
+        End If
     End Sub
 
     Public Function TransferDNBData(ByVal wbt As Excel.Workbook, ByVal wb As Excel.Workbook, Optional vals As Boolean = False) As XBRLData

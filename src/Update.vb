@@ -77,7 +77,10 @@ Module Update
                 MsgBox("There are no updates available.")
             End If
         Catch ex As Exception
-            MsgBox("There are no updates available.")
+            ' A failed download or update is shown, and Excel gets back its events and alerts.
+            oxlApp.EnableEvents = True
+            oxlApp.DisplayAlerts = True
+            MsgBox(ex.Message)
         End Try
     End Sub
 

@@ -61,6 +61,27 @@ Public Module Templates
         Return fileName
     End Function
 
+    ''' <summary>Writes texts into a sheet: address, text, address, text, ...</summary>
+    Public Sub Put(ws As IXLWorksheet, ParamArray cells() As String)
+        For i = 0 To cells.Length - 1 Step 2
+            ws.Cell(cells(i)).SetValue(cells(i + 1))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Adds a sheet with table's Table block when labels are given (labels from B3 down, values in
+    ''' C, closed on row 5) and its Rows block: column code C0010 in C8, row code R0010 in B9.
+    ''' </summary>
+    Public Function DimensionSheet(wb As XLWorkbook, sheet As String, table As String, ParamArray labels() As String) As IXLWorksheet
+        Dim ws = wb.Worksheets.Add(sheet)
+        For i = 0 To labels.Length - 1
+            ws.Cell(3 + i, 2).SetValue(labels(i))
+        Next
+        If labels.Length > 0 Then Put(ws, "F3", "/" & table & " Table label{2}", "G3", "/" & table & " Table value{3}", "F5", "//" & table & " Table label{2}", "G5", "//" & table & " Table value{3}")
+        Put(ws, "C8", "C0010", "F8", "/" & table & " Rows{2}", "G8", "/" & table & " Columns{3}", "B9", "R0010", "F9", "//" & table & " Rows{2}", "G9", "//" & table & " Columns{3}")
+        Return ws
+    End Function
+
     ''' <summary>A workbook that is not a template: one sheet, no General data.</summary>
     Public Function Plain(fileName As String) As String
         Using wb As New XLWorkbook()

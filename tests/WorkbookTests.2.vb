@@ -102,12 +102,11 @@ Partial Public Class WorkbookTests
             ' Placing the Table block left CurrentWS on the closed book's sheet, where the next
             ' import would look first and find nothing.
             API_Functions.CurrentWS = Nothing
-            addIn.Template.Activate()
-        End Try
+            addIn.Template.Activate()        End Try
     End Sub
 
     <Fact>
-    Public Sub CheckForUpdatesWithTheSameVersionSaysThereAreNone()
+    Public Sub CheckForUpdatesSaysWhenThereAreNoneAndWhenTheCheckFails()
         Dim manager = VersionManager("1.0")
         Dim book = addIn.Open(Templates.Template(Path.Combine(addIn.Folder, "Current.xlsx"), Versioned("1.0")))
         Try
@@ -115,6 +114,11 @@ Partial Public Class WorkbookTests
             addIn.Ribbon.CheckForUpdates.PerformClick()
             Assert.Equal("DorneLor Conversion Tools: There are no updates available.", Dialogs.Said())
             Assert.Same(book, addIn.App.ActiveWorkbook)
+
+            File.Delete(manager)
+            Dialogs.Answer(Dialogs.Click("OK"))
+            addIn.Ribbon.CheckForUpdates.PerformClick()
+            Assert.Contains("(404) Not Found", Dialogs.Said())
         Finally
             File.Delete(manager)
             book.Close(False)

@@ -6,9 +6,8 @@ Imports Microsoft.Office.Interop
 Imports Xunit
 
 ''' <summary>
-''' The tab's workbook jobs. Clear data and Import Excel template work on the fixture's template,
-''' the workbook Clear_Data took when it was first used; the other jobs open workbooks of their own
-''' and activate the template again when done.
+''' The tab's workbook jobs, on the active workbook: mostly the fixture's template; jobs that open
+''' workbooks of their own activate the template again when done.
 ''' </summary>
 <Collection("AddIn")>
 Partial Public Class WorkbookTests
@@ -17,7 +16,6 @@ Partial Public Class WorkbookTests
     Public Sub New(addIn As AddIn)
         Me.addIn = addIn
         addIn.Template.Activate()
-        Assert.Same(addIn.Template, Clear_Data.twb)
     End Sub
 
     Private Function Cell(wb As Excel.Workbook, sheet As String, address As String) As Object
@@ -116,6 +114,42 @@ Partial Public Class WorkbookTests
         Assert.Equal(before, Progresses().Count)
     End Sub
 
+    <Fact>
+    Public Sub ClearDataWorksOnTheActiveWorkbookAndReportsWhatStopsIt()
+        FillTemplate()
+        Dialogs.Answer(Dialogs.Click("No"))
+        addIn.Ribbon.ClearData.PerformClick()
+        ' Another template, whose S.05.02 Rows block has a Columns tag without its number, with a
+        ' sheet after it, and whose General data sheet was renamed after it was opened.
+        Dim name = Path.Combine(addIn.Folder, "Other.xlsx")
+        Dim wb = addIn.Open(Templates.Template(name, Sub(x)
+                                                         x.Worksheet("S.05.02").Cell("G8").Value = "/S.05.02.01 Columns"
+                                                         Templates.Put(Templates.DimensionSheet(x, "S.06.01", "S.06.01.01"), "C9", "5")
+                                                     End Sub))
+        wb.Sheets("General data").Name = "General"
+        Try
+            Dialogs.Answer(Dialogs.Click("Yes"), Dialogs.Click("OK"))
+            addIn.Ribbon.ClearData.PerformClick()
+
+            Assert.Equal(0, Dialogs.Pending())
+            Assert.Equal(Excel.XlCalculation.xlCalculationAutomatic, addIn.App.Calculation)
+            Assert.True(addIn.App.ScreenUpdating)
+            Assert.All(Flat(wb.Sheets("S.02.01").Range("C5:D8")), Sub(v) Assert.Null(v))
+            ' S.05.02 is cleared up to the broken tag and protected again.
+            Assert.Null(Cell(wb, "S.05.02", "C3"))
+            Assert.Equal(1200.0, Cell(wb, "S.05.02", "C9"))
+            Assert.Null(Cell(wb, "S.06.01", "C9"))
+            wb.SaveCopyAs(Path.Combine(addIn.Folder, "Other-copy.xlsx"))
+            Using saved As New XLWorkbook(Path.Combine(addIn.Folder, "Other-copy.xlsx"))
+                Assert.True(saved.Worksheet("S.05.02").IsProtected)
+            End Using
+            Assert.Equal(New Object() {1.0, 2.0, 3.0, 4.0, 5.0, 6.0, 7.0, 8.0}, Flat(addIn.Template.Sheets("S.02.01").Range("C5:D8")))
+        Finally
+            wb.Close(False)
+            addIn.Template.Activate()
+        End Try
+    End Sub
+
     ''' <summary>
     ''' Presses an Import Excel button, answering Yes to loading, yes or no to clearing the template
     ''' first, and the file dialog with source; then the given answers.
@@ -163,32 +197,34 @@ Partial Public Class WorkbookTests
     <Fact>
     Public Sub ImportExcelAddsRowsAndColumnsForRepeatedHeaders()
         Dim t = addIn.Template
-        ' A one-cell table whose column A code, .TT/.TTC and .TL/.TLC names let rows and columns
+        ' A two-by-two table whose column A code, .TT/.TTC and .TL/.TLC names let rows and columns
         ' be added; its closing Columns tag follows its last column through COLUMN().
-        Dim grow = AddSheet("S.23.01", {"A4", "S.23.01.01"}, {"C3", "Amount"}, {"C4", "C0010"}, {"F4", "/S.23.01.01 Rows{2}"}, {"G4", "/S.23.01.01 Columns{3}"},
-                            {"B5", "R0010"}, {"F6", "//S.23.01.01 Rows{2}"}, {"G6", "=""//S.23.01.01 Columns{""&COLUMN(C1)&""}"""})
+        Dim grow = AddSheet("S.23.01", {"A4", "S.23.01.01"}, {"C3", "Amount"}, {"D3", "Share"}, {"C4", "C0010"}, {"D4", "C0020"}, {"F4", "/S.23.01.01 Rows{2}"},
+                            {"G4", "/S.23.01.01 Columns{3}"}, {"B5", "R0010"}, {"B6", "R0020"}, {"F7", "//S.23.01.01 Rows{2}"}, {"G7", "=""//S.23.01.01 Columns{""&COLUMN(D1)&""}"""})
         grow.Names.Add("S.23.01.01.TT", grow.Range("C3"))
         grow.Names.Add("S.23.01.01.TTC", grow.Range("C4"))
         grow.Names.Add("S.23.01.01.TL", grow.Range("B5"))
         grow.Names.Add("S.23.01.01.TLC", grow.Range("B5"))
-        ' The source repeats the row header three times and the column header twice.
+        ' The source repeats the first row header three times and the first column header twice;
+        ' the headers after them come once.
         Dim src = Source("Repeated.xlsx",
             Sub(wb)
                 Dim g = wb.Worksheets.Add("S.23.01")
-                g.Cell("C4").Value = "C0010" : g.Cell("D4").Value = "C0010"
+                g.Cell("C4").Value = "C0010" : g.Cell("D4").Value = "C0010" : g.Cell("E4").Value = "C0020"
                 g.Cell("F4").Value = "/S.23.01.01 Rows{2}" : g.Cell("G4").Value = "/S.23.01.01 Columns{3}"
                 For r = 5 To 7
-                    g.Cell(r, 2).Value = "R0010" : g.Cell(r, 3).Value = r * 10 : g.Cell(r, 4).Value = r * 100
+                    g.Cell(r, 2).Value = "R0010" : g.Cell(r, 3).Value = r * 10 : g.Cell(r, 4).Value = r * 100 : g.Cell(r, 5).Value = r
                 Next
-                g.Cell("F7").Value = "//S.23.01.01 Rows{2}" : g.Cell("G7").Value = "//S.23.01.01 Columns{4}"
+                g.Cell("B8").Value = "R0020" : g.Cell("C8").Value = 80 : g.Cell("E8").Value = 8
+                g.Cell("F8").Value = "//S.23.01.01 Rows{2}" : g.Cell("G8").Value = "//S.23.01.01 Columns{5}"
             End Sub)
         Try
             ImportExcel(addIn.Ribbon.ImportXLSValues, True, Dialogs.ChooseFile(src))
 
             Dim ws = t.Sheets("S.23.01")
-            Assert.Equal(New Object() {"R0010", 50.0, 500.0, "R0010", 60.0, 600.0, "R0010", 70.0, 700.0}, Flat(ws.Range("B5:D7")))
-            Assert.Equal(New Object() {"Amount", "Amount", "C0010", "C0010"}, Flat(ws.Range("C3:D4")))
-            Assert.Equal("//S.23.01.01 Columns{4}", ws.Range("H8").Value)
+            Assert.Equal(New Object() {"R0010", 50.0, 500.0, 5.0, "R0010", 60.0, 600.0, 6.0, "R0010", 70.0, 700.0, 7.0, "R0020", 80.0, Nothing, 8.0}, Flat(ws.Range("B5:E8")))
+            Assert.Equal(New Object() {"Amount", "Amount", "Share", "C0010", "C0010", "C0020"}, Flat(ws.Range("C3:E4")))
+            Assert.Equal("//S.23.01.01 Columns{5}", ws.Range("H9").Value)
         Finally
             RemoveSheets("S.23.01")
         End Try
@@ -238,6 +274,16 @@ Partial Public Class WorkbookTests
     End Sub
 
     <Fact>
+    Public Sub ImportExcelShowsWhyAFileDoesNotOpen()
+        FillTemplate()
+        Dim broken = Path.Combine(addIn.Folder, "Broken.xlsx")
+        File.WriteAllText(broken, "no workbook")
+        ImportExcel(addIn.Ribbon.ImportXLSValues, False, Dialogs.ChooseFile(broken), Dialogs.Click("OK"))
+        Assert.True(addIn.App.EnableEvents)
+        Assert.Equal(New Object() {1.0, 2.0, 3.0, 4.0, 5.0, 6.0, 7.0, 8.0}, Flat(addIn.Template.Sheets("S.02.01").Range("C5:D8")))
+    End Sub
+
+    <Fact>
     Public Sub ImportExcelListsFactsWithoutACellInXbrlErrors()
         Dim src = Source("Unknown.xlsx", Sub(wb) wb.Worksheet("S.02.01").Cell("B7").Value = "R0999")
         ImportExcel(addIn.Ribbon.ImportXLSValues, True, Dialogs.ChooseFile(src), Dialogs.Click("OK"))
@@ -252,8 +298,7 @@ Partial Public Class WorkbookTests
     ''' sheet T1 with two /DATA blocks (row codes in B, column codes 010 and BE020 in C:D), each
     ''' above its /DIM block (properties in C, values in D): CBRK 5 and CUR EUR, then CBRK 5, CUR
     ''' GBP and Nihil true. D5 is filled grey (no value may go there), C6 holds 0, D6 adds up C4:C5.
-    ''' It holds an XBRL errors sheet: SaveErrors would add a missing one to Clear_Data.twb, the
-    ''' template, rather than to this workbook.
+    ''' It holds an XBRL errors sheet for the lists the jobs save.
     ''' </summary>
     Private Shared Function SchemaA(fileName As String) As String
         Using wb As New XLWorkbook()
@@ -338,11 +383,15 @@ Partial Public Class WorkbookTests
     End Sub
 
     <Fact>
-    Public Sub ImportDataListsForbiddenAndMissingCells()
+    Public Sub ImportDataAddsNewCountriesAndListsForbiddenAndMissingCells()
         Dim wb = addIn.Open(SchemaA(Path.Combine(addIn.Folder, "Refused.xlsx")))
         Try
-            ImportData(wb, False, "T1,EUR,BE,,020,110,5", "T1,EUR,,,010,999,1")
-            Assert.Null(wb.Sheets("T1").Range("D5").Value)
+            ImportData(wb, False, "T1,EUR,BE,,020,110,5", "", "T1,EUR,,,010,999,1", "T1,EUR,FR,,030,100,6")
+            Dim t = wb.Sheets("T1")
+            Assert.Null(t.Range("D5").Value)
+            ' A new country's column is added right of the block, and the tag's columns grow by one.
+            Assert.Equal(New Object() {"010", "BE020", "FR030", 1500.4, 0.25, 6.0}, Flat(t.Range("C3:E4")))
+            Assert.Equal("/DATA {""Rows"":2,""Columns"":""3:5""}", t.Range("B3").Value)
             Assert.Equal(New Object() {"Value 5 not inserted in cell T1!$D$5: cell is forbidden.",
                                         "Could not find cell for dataline with value 1 on row 999 and column 010 in table T1 with currency EUR"}, Flat(wb.Sheets("XBRL errors").Range("B2:B3")))
         Finally
