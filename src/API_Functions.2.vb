@@ -92,7 +92,7 @@ Partial Module API_Functions
                         Do
                             ' GetSaveAsFilename returns the Boolean False on cancel, which becomes
                             ' the string "False" here; File.Exists is then false, the loop exits,
-                            ' and the check below skips saving.
+                            ' and the check after it ends the conversion.
                             saveFile = ExcelApp.GetSaveAsFilename(ReportFileName, "Zip files (*.zip),*.zip", , "Save XBRL-CSV file")
                             If IO.File.Exists(saveFile) Then
                                 If MsgBox("A file already exists with this name. Do you want to overwrite it?", vbYesNo) = vbYes Then
@@ -102,6 +102,7 @@ Partial Module API_Functions
                                 Exit Do
                             End If
                         Loop
+                        If saveFile = "False" Then Exit Sub
                     Else
                         saveFile = ReportFileName
                     End If
@@ -186,14 +187,13 @@ Partial Module API_Functions
                 System.IO.File.WriteAllText(Replace(Replace(saveFile, ".zip", ".htm"), ".xml", ".htm"), htmlReport)
                 Desktop.Open(Replace(Replace(saveFile, ".zip", ".htm"), ".xml", ".htm"))
             End If
-
+        Finally
             ' Dir returns "" when the file is missing, so the copy is deleted only if it exists.
             If Dir(XBRLExcelfile) <> "" Then
                 Kill(XBRLExcelfile)
             End If
-        Finally
-            ' This runs on every exit, including errors, so the status bar and token are always
-            ' cleared.
+            ' This runs on every exit, including errors, so the copy is removed and the status
+            ' bar and token are always cleared.
             Globals.ThisAddIn.Application.StatusBar = ""
             token = ""
         End Try

@@ -66,7 +66,7 @@ Partial Module API_Functions
             statusscrivens = "Geupload - Niet valide"
         End If
 
-        Dim date_time As String = DateTime.Now.ToString("yyyy-MM-dd hh:mm")
+        Dim date_time As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm")
         Dim username = Environ("username")
 
         ' First upload creates the status list with one entry. The element order matches
@@ -102,7 +102,7 @@ Partial Module API_Functions
     ''' </summary>
     Function CreateStatusNode(status As String, xmldoc As XmlDocument, xbrlid As String) As XmlNode
 
-        Dim date_time As String = DateTime.Now.ToString("yyyy-MM-dd hh:mm")
+        Dim date_time As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm")
         Dim username = Environ("username")
 
         Dim elStatus As XmlElement = xmldoc.CreateElement("status")
@@ -190,6 +190,7 @@ Partial Module API_Functions
 
         Dim xbrlfile = My.Computer.FileSystem.OpenTextFileReader(filename)
         Dim xbrlString As String = xbrlfile.ReadToEnd()
+        xbrlfile.Close()
         Dim byteArray() As Byte = New UTF8Encoding().GetBytes(xbrlString)
         Dim xbrlByteString As Stream = New MemoryStream(byteArray)
         Dim xbrlstream As New XmlDocument

@@ -9,8 +9,8 @@ Imports System.Text
 Partial Module API_Functions
     ''' <summary>
     ''' Checks each validation row (from row 2: A and D give the name, B the table, C the formula)
-    ''' and appends the name of every formula that evaluates to False; any row that throws is
-    ''' skipped.
+    ''' and appends the name of every formula that does not evaluate to True; any row that throws
+    ''' is skipped.
     ''' </summary>
     Public Sub CheckExtraErrors(xbrlData As XBRLData, ws As Worksheet)
 
@@ -80,7 +80,7 @@ Partial Module API_Functions
                     ' becomes "5>0".
                     formel = formel.Replace(formelstr(j), factstr(j))
                 Next
-                If ws.Application.Evaluate(formel) = False Then errors.Append(formelName & vbNewLine)
+                If Not Equals(ws.Application.Evaluate(formel), True) Then errors.Append(formelName & vbNewLine)
 
             Catch
             End Try
@@ -111,6 +111,8 @@ Partial Module API_Functions
             app.EnableEvents = False
             app.Calculation = XlCalculation.xlCalculationManual
             referenceList = New StringBuilder
+            ' A sheet kept from an earlier import, maybe of another workbook, is not looked at first.
+            CurrentWS = Nothing
             iReset = 2
             For Each ws As Worksheet In wb.Sheets
                 ShowColumns(ws)
@@ -222,9 +224,11 @@ Partial Module API_Functions
         Dim headerEnd As Microsoft.Office.Interop.Excel.Range
         Dim str As String
         On Error GoTo getout
+allSheets:
         For Each Ws In wb.Sheets
             ' While CurrentWS is set, that sheet is examined instead of the enumerated one; it is
-            ' cleared whenever a sheet yields no range.
+            ' cleared whenever a sheet yields no range, and the search then starts again from the
+            ' first sheet, which it took the place of.
             If Not CurrentWS Is Nothing Then Ws = CurrentWS
             If Ws.Name = tableName Then
                 ' A "/" marker takes precedence over "!"; the Columns marker repeats the prefix
@@ -252,6 +256,7 @@ Partial Module API_Functions
                 End If
             End If
 lastWS:
+            If CurrentWS IsNot Nothing Then CurrentWS = Nothing : GoTo allSheets
             CurrentWS = Nothing
         Next
 ' Any error during the search also ends here and returns Nothing.

@@ -34,7 +34,8 @@ Partial Module API_Functions
         For Each sheet As Worksheet In wb.Sheets
             ws = sheet
             ' A CurrentWS set before the call replaces the loop's sheet on the first pass. It is
-            ' reset at skiptonext, so later passes use their own sheet.
+            ' reset at skiptonext, which then examines the loop's sheet, so later passes use their
+            ' own sheet.
             If CurrentWS IsNot Nothing Then
                 ws = CurrentWS
             End If
@@ -60,9 +61,9 @@ Partial Module API_Functions
                 If valuesrange Is Nothing Then
                     valuesrange = ws.UsedRange.Find(delim & delim & "*Table", , XlFindLookIn.xlValues, XlLookAt.xlPart)
                 End If
-                ' Both the Rows and Columns markers are required. Without either, this sheet is
-                ' skipped.
-                If startrow Is Nothing = True Or startcolumn Is Nothing = True Then
+                ' The Rows and Columns markers and the label and value markers are required.
+                ' Without any of them, this sheet is skipped.
+                If startrow Is Nothing = True Or startcolumn Is Nothing = True Or labelrange Is Nothing Or valuesrange Is Nothing Then
                     GoTo skiptonext
                 End If
                 If labelrange IsNot Nothing Then
@@ -82,7 +83,7 @@ Partial Module API_Functions
                         ' For "s" names the digits after "s" are a position, e.g. "s4" gives 4.
                         dimcol = Mid(Dimvalue.name, 2)
                         'If the range for element/dimension is NOT the same
-                        If (CStr(rCell.Cells(dimcol, rCell.Columns.Count).value) <> "") And
+                        If (CStr(rCell.Cells(1, rCell.Columns.Count).value) <> "") And
                             (rCell.Cells(1, rCell.Columns.Count).value <>
                              Clear_Data.twb.Sheets("Hierarchies").Range(Mid(rCell.Cells(1, rCell.Columns.Count).validation.formula1, 2)) _
                                  .Cells(1, 1).Value) Then
@@ -91,10 +92,11 @@ Partial Module API_Functions
 
                         End If
                     Else
+                        dimcol = 0
                         On Error Resume Next
                         ' Match returns a 1-based position within the block's first column, which
                         ' lines up with the row index used in rCell.Cells. On Resume Next, a
-                        ' failed Match leaves dimcol unchanged.
+                        ' failed Match leaves dimcol at 0, so row 1 is used.
                         dimcol = ws.Application.WorksheetFunction.Match(Dimvalue.label, rCell.Columns(1), 0)
                         If dimcol = 0 Then
                             dimcol = 1
@@ -227,6 +229,7 @@ Partial Module API_Functions
                     If valuesrange Is Nothing Then
                         valuesrange = ws.UsedRange.Find(altdelim & altdelim & tablename & "* Table", , XlFindLookIn.xlValues, XlLookAt.xlPart)
                     End If
+                    If labelrange Is Nothing Or valuesrange Is Nothing Then GoTo skiptonext
                     If labelrange IsNot Nothing Then
                         sRow = labelrange.Row
                         eRow = valuesrange.Row
@@ -292,6 +295,7 @@ Partial Module API_Functions
 
                         For Each Dimvalue As DimensionValue In dimensionValues
                             If FileKind = "CRDIV" And Left(Dimvalue.name, 1) = "s" And xls = False Then
+                                dimcol = Mid(Dimvalue.name, 2)
                                 rCell.Parent.Unprotect
                                 rCell.Cells(1, rCell.Columns.Count).value =
                                     Clear_Data.twb.Sheets("Hierarchies").Range(Mid(rCell.Cells(1, rCell.Columns.Count).validation.formula1, 2)) _
@@ -318,6 +322,7 @@ Partial Module API_Functions
                     Else
                         For Each Dimvalue As DimensionValue In dimensionValues
                             If FileKind = "CRDIV" And Left(Dimvalue.name, 1) = "s" And xls = False Then
+                                dimcol = Mid(Dimvalue.name, 2)
                                 rCell.Parent.unprotect
                                 rCell.Cells(1, rCell.Columns.Count).value =
                                     Clear_Data.twb.Sheets("Hierarchies").Range(Mid(rCell.Cells(1, rCell.Columns.Count).validation.formula1, 2)) _
@@ -351,6 +356,7 @@ Partial Module API_Functions
 ' next sheet.
 skiptonext:
             CurrentWS = Nothing
+            If ws IsNot sheet Then ws = sheet : GoTo 2
         Next
         ' No sheet held both markers for this table.
         Return Nothing

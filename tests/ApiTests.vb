@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.IO.Compression
+Imports System.Windows.Forms
 Imports System.Xml.Linq
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Tools.Ribbon
@@ -19,8 +20,6 @@ Public Class ApiTests
         Me.addIn = addIn
         t = addIn.Template
         t.Activate()
-        ' SaveErrors adds its sheet to the workbook Clear_Data takes at its first use: the template.
-        Assert.Same(t, Clear_Data.twb)
     End Sub
 
     ''' <summary>
@@ -200,6 +199,13 @@ Public Class ApiTests
             Assert.Equal("""cC0010"",""cC0020"",""cC0030""" & vbCrLf & """1200"",""300"",""0.25""" & vbCrLf & """800"",""pending"",""""" & vbCrLf & """2000"","""",""""" & vbCrLf,
                          text("reports/s.05.02.01.csv"))
         End Using
+
+        ' Save As cancelled writes nothing: no package, no report.
+        File.Delete("False")
+        Dialogs.Answer(Dialogs.Click("Save As"), Dialogs.Click("Cancel"))
+        RunTask(addIn.Ribbon.XbrlCSVConvert)
+        Assert.Equal("Save XBRL File" & vbLf & "Save XBRL-CSV file", Dialogs.Said())
+        Assert.False(File.Exists("False"))
     End Sub
 
     <Fact>
@@ -247,8 +253,11 @@ Public Class ApiTests
         check(4, "dimension", "S.02.01.01", "{tab:C0010,c1,other}>250")
         check(5, "missing", "S.02.01.01", "{tab:C0020,c0,}>0")
         check(6, "other table", "S.06.02.01", "1=2")
+        ' A text fact makes the formula an error, which fails the check.
+        check(7, "text", "S.02.01.01", "{tab:C0020,c3,}>0")
         t.Activate()
-        Dim xbrl = Instance("Checked.xbrl", Lei, "2024-12-31", Valid)
+        Dim xbrl = Instance("Checked.xbrl", Lei, "2024-12-31", Valid.Append(New String() {"S.02.01.01", "R0070", "C0020", "none"}).ToArray())
+        File.WriteAllText(xbrl, File.ReadAllText(xbrl).Replace(" unitRef=""u"" decimals=""2"">none", ">none"))
         Try
             Dialogs.Answer(Dialogs.ChooseFile(xbrl), Dialogs.Click("Yes"), Dialogs.Click("OK"))
             addIn.Ribbon.AuditXBRL.PerformClick()
@@ -258,7 +267,7 @@ Public Class ApiTests
         End Try
 
         Assert.EndsWith("XBRL File is valid.", Dialogs.Said())
-        Assert.Equal({"order: row 3", "dimension: row 4", "missing: row 5", Nothing, "XBRL file is valid."}, TakeErrors())
+        Assert.Equal({"order: row 3", "dimension: row 4", "missing: row 5", "text: row 7", Nothing, "XBRL file is valid."}, TakeErrors())
     End Sub
 
     <Fact>
@@ -367,5 +376,93 @@ Public Class ApiTests
         Assert.All(statuses, Sub(s) Assert.Equal({"timestamp", "omschrijving", "gebruiker", "xbrlid"}, s.Elements().Select(Function(e) e.Name.LocalName)))
         Assert.All(statuses, Sub(s) Assert.Equal("Geupload - Valide", s.Element("omschrijving").Value))
         Assert.All(statuses, Sub(s) Assert.Equal(Environment.GetEnvironmentVariable("USERNAME"), s.Element("gebruiker").Value))
+        Assert.All(statuses, Sub(s) Assert.InRange(Date.ParseExact(s.Element("timestamp").Value, "yyyy-MM-dd HH:mm", Nothing), Now.AddMinutes(-10), Now))
+    End Sub
+    ''' <summary>Imports xbrl into wb, which is activated first, and closes wb after check.</summary>
+    Private Sub ImportInto(wb As Excel.Workbook, xbrl As String, check As Action, ParamArray more() As Action(Of Form))
+        Try
+            wb.Activate()
+            Dialogs.Answer({Dialogs.ChooseFile(xbrl)}.Concat(more).ToArray())
+            addIn.Ribbon.LoadXBRLFile.PerformClick()
+            check()
+        Finally
+            wb.Close(False)
+            t.Activate()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ImportGoesIntoTheActiveWorkbookAndSearchesAllItsSheets()
+        ' A DNB template, whose tags stay in sight after an import; placing its Table block keeps
+        ' that sheet, to be looked at first by the next search.
+        Dim first = addIn.Open(Templates.Template(Path.Combine(addIn.Folder, "First.xlsx"), Sub(x) x.Worksheet("General data").Cell("D20").SetValue("DNB 1.0")))
+        Dialogs.Answer(Dialogs.ChooseFile(Instance("First.xbrl", Lei, "2024-12-31", New String() {"S.05.02.01", "R0010", "C0010", "1300", "Country=DE", "Currency=EUR"})))
+        addIn.Ribbon.LoadXBRLFile.PerformClick()
+        ' Another template, whose first sheet is S.02.01.
+        Dim wb = addIn.Open(Templates.Template(Path.Combine(addIn.Folder, "Second.xlsx"), Sub(x) x.Worksheet("S.02.01").Position = 1))
+        Dim second = Instance("Second.xbrl", Lei, "2024-12-31", New String() {"S.05.02.01", "R0010", "C0010", "1400", "Country=DE", "Currency=EUR"},
+                              New String() {"S.02.01.01", "R0010", "C0010", "9"})
+        ImportInto(wb, second, Sub()
+                                   Assert.Equal("Open the XBRL file", Dialogs.Said())
+                                   Assert.Equal(New Object() {1400.0, 9.0}, New Object() {wb.Sheets("S.05.02").Range("C9").Value, wb.Sheets("S.02.01").Range("C5").Value})
+                                   Assert.Equal(1300.0, first.Sheets("S.05.02").Range("C9").Value)
+                               End Sub)
+        first.Close(False)
+    End Sub
+
+    <Fact>
+    Public Sub ImportPlacesDimensionsOnlyInATableBlock()
+        ' S.08.01.01 holds DE and EUR; Other is no label of its block. S.07.01 and S.09.01.01 have
+        ' no Table block.
+        Dim wb = addIn.Open(Templates.Template(Path.Combine(addIn.Folder, "Dims.xlsx"),
+                            Sub(x)
+                                Templates.Put(Templates.DimensionSheet(x, "S.08.01.01", "S.08.01.01", "Country", "Currency"), "C3", "DE", "C4", "EUR")
+                                Templates.DimensionSheet(x, "S.07.01", "S.07.01.01")
+                                Templates.DimensionSheet(x, "S.09.01.01", "S.09.01.01")
+                            End Sub))
+        Dim xbrl = Instance("Dims.xbrl", Lei, "2024-12-31", New String() {"S.08.01.01", "R0010", "C0010", "42", "Country=DE", "Currency=EUR", "Other=DE"},
+                            New String() {"S.07.01.01", "R0010", "C0010", "7", "Country=DE"})
+        Dim notFound = "Open the XBRL file" & vbLf & "DorneLor Conversion Tools: Could not find {0} in this file. Please contact DorneLor for support."
+        ImportInto(wb, xbrl, Sub()
+                                 Assert.Equal(String.Format(notFound, "S.07.01.01"), Dialogs.Said())
+                                 ' No value differs from the block's, so no copy of the sheet is made.
+                                 Assert.Equal(42.0, wb.Sheets("S.08.01.01").Range("C9").Value)
+                                 Assert.Equal(7, wb.Sheets.Count)
+
+                                 Dialogs.Answer(Dialogs.ChooseFile(Instance("Dims2.xbrl", Lei, "2024-12-31", New String() {"S.09.01.01", "R0010", "C0010", "9", "Country=DE"})), Dialogs.Click("OK"))
+                                 addIn.Ribbon.LoadXBRLFile.PerformClick()
+                                 Assert.Equal(String.Format(notFound, "S.09.01.01"), Dialogs.Said())
+                             End Sub, Dialogs.Click("OK"))
+    End Sub
+
+    <Fact>
+    Public Sub ImportOfACrdivFileWritesHierarchyLevelsAndCopiesSheetsOnAConflict()
+        ' Table names ending in .1 or .3 give level 1 or 3 of the list named Levels, which the
+        ' blocks' first value cell offers; C.01 and C.03 already hold another level. C.02 is the
+        ' first sheet.
+        Dim wb = addIn.Open(Templates.Template(Path.Combine(addIn.Folder, "Crdiv.xlsx"),
+                            Sub(x)
+                                x.Worksheet("General data").Cell("D20").SetValue("CRDIV 3.0")
+                                Templates.Put(x.Worksheets.Add("Hierarchies"), "A1", "L1", "A2", "L2", "A3", "L3")
+                                x.NamedRanges.Add("Levels", x.Worksheet("Hierarchies").Range("A1:A3"))
+                                For Each s In {"C.01", "C.02", "C.03"}
+                                    Dim ws = Templates.DimensionSheet(x, s, If(s = "C.01", s, s & ".01"), "Level", "Country")
+                                    ws.Cell("C3").SetDataValidation().List("Levels")
+                                Next
+                                x.Worksheet("C.01").Cell("C3").SetValue("L2")
+                                x.Worksheet("C.03").Cell("C3").SetValue("L3")
+                                x.Worksheet("C.02").Position = 1
+                            End Sub))
+        Dim xbrl = Instance("Crdiv.xbrl", Lei, "2024-12-31", New String() {"C.01.3", "R0010", "C0010", "1", "Country=DE"},
+                            New String() {"C.02.01.3", "R0010", "C0010", "2", "Country=DE"}, New String() {"C.03.01.1", "R0010", "C0010", "3", "Country=DE"})
+        ImportInto(wb, xbrl, Sub()
+                                 Assert.Equal("Open the XBRL file", Dialogs.Said())
+                                 Dim block = Function(s As String) CType(wb.Sheets(s).Range("C3:C4").Value, Object(,)).Cast(Of Object)().Concat({wb.Sheets(s).Range("C9").Value})
+                                 Assert.Equal(New Object() {"L2", Nothing, Nothing}, block("C.01"))
+                                 Assert.Equal(New Object() {"L1", "DE", 1.0}, block("C.01 (2)"))
+                                 Assert.Equal(New Object() {"L3", "DE", 2.0}, block("C.02"))
+                                 Assert.Equal(New Object() {"L3", Nothing, Nothing}, block("C.03"))
+                                 Assert.Equal(New Object() {"L1", "DE", 3.0}, block("C.03 (2)"))
+                             End Sub)
     End Sub
 End Class

@@ -99,10 +99,8 @@ Partial Public Class WorkbookTests
             File.Delete(manager)
             File.Delete(Path.Combine(Path.GetTempPath(), "DorneLor_TempFile.xlsm"))
             book.Close(False)
-            ' Placing the Table block left CurrentWS on the closed book's sheet, where the next
-            ' import would look first and find nothing.
-            API_Functions.CurrentWS = Nothing
-            addIn.Template.Activate()        End Try
+            addIn.Template.Activate()
+        End Try
     End Sub
 
     <Fact>
