@@ -104,7 +104,9 @@ Partial Module API_Functions
 
             End If
 
-            ' If the request threw, xresponse was never assigned and Nothing is returned.
+            ' If the request threw, xresponse was never assigned and Nothing is returned. The
+            ' response is read in full, so the client and its connection are released here.
+            httpclient.Dispose()
             Return xresponse
 
         Catch ex As Exception

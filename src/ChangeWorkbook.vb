@@ -43,6 +43,7 @@ CreateSheet:
 				oldSheet.Visible = XlSheetVisibility.xlSheetHidden
 			End If
 		Catch ex As Exception
+			MsgBox(ex.Message)
 		Finally
 			' Events are always turned back on, even when creating the sheet fails.
 			oxlApp.EnableEvents = True
@@ -124,6 +125,7 @@ CreateSheet:
 ErrorHandler:
 		' Erl reports the nearest numeric label above the failing line.
 		MsgBox("Error on line " & Err.Erl & ": " & Err.Description)
+		If wsl IsNot Nothing Then wsl.Protect()
 	End Sub
 
 	Sub AddColumns(Optional ByVal cl As Range = Nothing, Optional ByVal Ln As String = "")
@@ -227,6 +229,7 @@ ErrorHandler:
 		Exit Sub
 ErrorHandler:
 		MsgBox("Error on line " & Err.Erl & ": " & Err.Description)
+		If ws IsNot Nothing Then ws.Protect()
 	End Sub
 
 End Module

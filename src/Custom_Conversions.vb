@@ -182,14 +182,16 @@ Module Custom_Conversions
         If childnode.ParentNode.LocalName = "schema" Then
             If xmldoc.SelectNodes("//" & childnode.Attributes("name").Value, xmlnsmgr).Count = 0 Then
                 xmldoc.AppendChild(xmldoc.CreateNode(Xml.XmlNodeType.Element, childnode.Attributes("name").Value, Nothing))
-                xmldoc.DocumentElement.SetAttribute("xmlns:xsi", childnode.NamespaceURI)
-                xmldoc.DocumentElement.SetAttribute("xsi:noNamespaceSchemaLocation", "AIFMD_DATMAN_V1.2.xsd")
-                xmlnsmgr.AddNamespace("xsi", childnode.NamespaceURI)
+                xmldoc.DocumentElement.SetAttribute("xmlns:xsi", "http://www.w3.org/2001/XMLSchema-instance")
+                xmldoc.DocumentElement.SetAttribute("noNamespaceSchemaLocation", "http://www.w3.org/2001/XMLSchema-instance", "AIFMD_DATMAN_V1.2.xsd")
+                xmlnsmgr.AddNamespace("xsi", "http://www.w3.org/2001/XMLSchema-instance")
                 ' The declaration and comment come first, so the last child is the root just
                 ' added.
                 Return xmldoc.LastChild
             End If
-        End If        Do While childnode.LocalName <> "complexType"
+            Return xmldoc.DocumentElement
+        End If
+        Do While childnode.LocalName <> "complexType"
             childnode = childnode.ParentNode
         Loop
         ' A named complexType leads to the first element whose type refers to it; an anonymous one

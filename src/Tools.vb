@@ -23,7 +23,7 @@ Public Class Tools
     End Sub
 
     Private Sub LoadXBRLFile_Click(ByVal sender As Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles LoadXBRLFile.Click
-        ' Any error in the steps below jumps to L0 and ends the import without a message.
+        ' Any error in the steps below jumps to L0, which shows it and ends the import.
         On Error GoTo L0
 
 1:      Dim FDialog As New OpenFileDialog
@@ -45,6 +45,7 @@ Public Class Tools
 6:      API_Functions.RenderJson(XBRL)
 
 L0:
+        If Err.Number <> 0 Then MsgBox(Err.Description)
 
     End Sub
 

@@ -197,9 +197,10 @@ Module TransferData
                                         ' Errors from either lookup are ignored; the copy runs
                                         ' only when both ranges were found.
                                         If actie Is Nothing And cY = False And cX = False Then
+                                            Dim TD_range As Excel.Range = Nothing, TD_range_new As Excel.Range = Nothing
                                             On Error Resume Next
-                                            Dim TD_range As Excel.Range = ws.Range(template & ".TD")
-                                            Dim TD_range_new As Excel.Range = Clear_Data.twb.Sheets(TD_range.Parent.name).range(template & ".TD")
+                                            TD_range = ws.Range(template & ".TD")
+                                            TD_range_new = Clear_Data.twb.Sheets(TD_range.Parent.name).range(template & ".TD")
 
                                             On Error GoTo fout
                                             If TD_range IsNot Nothing And TD_range_new IsNot Nothing Then
@@ -414,7 +415,7 @@ fout:
         oxlApp.Calculation = Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationAutomatic
         wbt.Sheets("General data").Activate
 
-        progform.Hide()
+        progform.Close()
 
         If earr <> "" Then
             MsgBox("The following sheets could not be transferred:" & vbCrLf & vbCrLf & earr)
@@ -506,7 +507,7 @@ fout:
 
                         rij = start_row + oxlApp.WorksheetFunction.Match(CLng(rownumber), ws.Range(ws.Cells(start_row, cnt), ws.Cells(row_name_row, cnt)), 0) - 1
                     End If
-                    rij = rij + Ynum
+                    If rij <> 0 Then rij = rij + Ynum
                     ' Column labels sit in the tag row, from column cnt up to the tag's own
                     ' column.
                     lastrow = ws.Cells(start_row, 1).EntireRow.find(SH & template).Column
@@ -516,8 +517,9 @@ fout:
 
                         lastcolom = cnt + oxlApp.WorksheetFunction.Match(CLng(columnnumber), ws.Range(ws.Cells(start_row, cnt), ws.Cells(start_row, lastrow)), 0) - 1
                     End If
-                    lastcolom = lastcolom + Xnum
-
+                    If lastcolom <> 0 Then lastcolom = lastcolom + Xnum
+                    ' Errors past the lookups, such as a failed write, reach the caller.
+                    On Error GoTo 0
 
                     If rij = 0 Or lastcolom = 0 Then
                         MsgBox("Regel {r" & rownumber & "}, {c" & columnnumber & "}, Template " & template & "  Not found.")
@@ -639,6 +641,7 @@ fout:
                                             ws.Copy(, wb.Sheets(Replace(Split(ws.Name, " ")(0) & " (" & NewSheetNum + 1 & ")", " (1)", "")))
                                             NewSheetNum = NewSheetNum + 1
                                             ws = wb.Sheets(Split(ws.Name, " ")(0) & " (" & NewSheetNum + 1 & ")")
+                                            wsn = ws
                                             ClearSheet(ws)
                                             ws.Calculate()
                                             TableRange = ws.Range(ws.Cells(start_row, aantal), ws.Cells(iname, aantal))
@@ -676,7 +679,7 @@ fout:
                                     If rij = 0 Then
                                         rij = lc + oxlApp.WorksheetFunction.Match(CLng(rownumber), ws.Range(ws.Cells(lc, lastrow), ws.Cells(iname, lastrow)), 0) - 1
                                     End If
-                                    rij = rij + Ynum
+                                    If rij <> 0 Then rij = rij + Ynum
                                     lastcolom = ws.Cells(lc, 1).EntireRow.find(SH & template).column
 
                                     kolom = lastrow + oxlApp.WorksheetFunction.Match(columnnumber, ws.Range(ws.Cells(lc, lastrow), ws.Cells(lc, lastcolom)), 0) - 1
@@ -684,7 +687,8 @@ fout:
 
                                         kolom = lastrow + oxlApp.WorksheetFunction.Match(CLng(columnnumber), ws.Range(ws.Cells(lc, lastrow), ws.Cells(lc, lastcolom)), 0) - 1
                                     End If
-                                    kolom = kolom + Xnum
+                                    If kolom <> 0 Then kolom = kolom + Xnum
+                                    On Error GoTo fout
 
                                     If rij = 0 Or kolom = 0 Then
 
@@ -765,7 +769,7 @@ fout:
                     ' For n source rows (n ≥ 2), n - 1 rows are inserted at the end marker.
                     ' Together with the template row above it, the block then has n rows, and all
                     ' of them get that row's formats.
-                    ws.Range(ws.Cells(iname, 1), ws.Cells(iname + rij.Rows.Count - 2, 1)).EntireRow.Insert(Excel.XlInsertShiftDirection.xlShiftDown, Excel.XlInsertFormatOrigin.xlFormatFromLeftOrAbove)
+                    If rij.Rows.Count > 1 Then ws.Range(ws.Cells(iname, 1), ws.Cells(iname + rij.Rows.Count - 2, 1)).EntireRow.Insert(Excel.XlInsertShiftDirection.xlShiftDown, Excel.XlInsertFormatOrigin.xlFormatFromLeftOrAbove)
 
                     ws.Rows(iname - 1).Copy
                     ws.Range(ws.Cells(iname - 1, 1), ws.Cells(iname + rij.Rows.Count - 2, 1)).EntireRow.PasteSpecial(Paste:=Excel.XlPasteType.xlPasteFormats, Operation:=Excel.XlPasteSpecialOperation.xlPasteSpecialOperationNone)
@@ -776,7 +780,7 @@ fout:
                     ' Formulas are written in chunks of 100 rows. For 250 rows the loop writes
                     ' rows 1-100 and 101-200 and leaves startY at 200, and the last write takes
                     ' rows 201-250.
-                    Dim lastY As Long = (rij.Rows.Count Mod 100)
+                    Dim lastY As Long = ((rij.Rows.Count - 1) Mod 100) + 1
                     If rij.Rows.Count > 100 Then
                         For startY = 0 To rij.Rows.Count - lastY - 100 Step 100
                             ' Formula strings are written as they stand, so A1 references keep
