@@ -63,7 +63,7 @@ Partial Class Tools
         Me.Manual = Me.Factory.CreateRibbonButton()
         Me.versionlabel = Me.Factory.CreateRibbonGroup()
         Me.AppLabel = Me.Factory.CreateRibbonLabel()
-        Me.Tools2 = Me.Factory.CreateRibbonGroup()
+        Me.ToolsGroup = Me.Factory.CreateRibbonGroup()
         Me.btnAbout = Me.Factory.CreateRibbonButton()
         Me.btnFileReportTool = Me.Factory.CreateRibbonButton()
         Me.btnForeignImport = Me.Factory.CreateRibbonButton()
@@ -78,7 +78,7 @@ Partial Class Tools
         Me.Edit.SuspendLayout()
         Me.Settings.SuspendLayout()
         Me.versionlabel.SuspendLayout()
-        Me.Tools2.SuspendLayout()
+        Me.ToolsGroup.SuspendLayout()
         Me.SuspendLayout()
         '
         'DorneLor
@@ -87,7 +87,7 @@ Partial Class Tools
         Me.DorneLor.Groups.Add(Me.Solvency)
         Me.DorneLor.Groups.Add(Me.Edit)
         Me.DorneLor.Groups.Add(Me.Settings)
-        Me.DorneLor.Groups.Add(Me.Tools2)
+        Me.DorneLor.Groups.Add(Me.ToolsGroup)
         Me.DorneLor.Groups.Add(Me.versionlabel)
         Me.DorneLor.Label = "DorneLor Conversion Tools"
         Me.DorneLor.Name = "DorneLor"
@@ -245,18 +245,18 @@ Partial Class Tools
         Me.Manual.OfficeImageId = "Help"
         Me.Manual.ShowImage = True
         '
-        'Tools2
+        'ToolsGroup
         '
-        Me.Tools2.Items.Add(Me.btnAbout)
-        Me.Tools2.Items.Add(Me.btnFileReportTool)
-        Me.Tools2.Items.Add(Me.btnForeignImport)
-        Me.Tools2.Items.Add(Me.btnFormSettings)
-        Me.Tools2.Items.Add(Me.btnFormulaGenerator)
-        Me.Tools2.Items.Add(Me.btnHistoryInventory)
-        Me.Tools2.Items.Add(Me.btnAPILogin)
-        Me.Tools2.Items.Add(Me.btnAPILogout)
-        Me.Tools2.Label = "Tools"
-        Me.Tools2.Name = "Tools2"
+        Me.ToolsGroup.Items.Add(Me.btnAbout)
+        Me.ToolsGroup.Items.Add(Me.btnFileReportTool)
+        Me.ToolsGroup.Items.Add(Me.btnForeignImport)
+        Me.ToolsGroup.Items.Add(Me.btnFormSettings)
+        Me.ToolsGroup.Items.Add(Me.btnFormulaGenerator)
+        Me.ToolsGroup.Items.Add(Me.btnHistoryInventory)
+        Me.ToolsGroup.Items.Add(Me.btnAPILogin)
+        Me.ToolsGroup.Items.Add(Me.btnAPILogout)
+        Me.ToolsGroup.Label = "Tools"
+        Me.ToolsGroup.Name = "ToolsGroup"
         '
         'btnAbout
         '
@@ -339,8 +339,8 @@ Partial Class Tools
         Me.Edit.PerformLayout()
         Me.Settings.ResumeLayout(False)
         Me.Settings.PerformLayout()
-        Me.Tools2.ResumeLayout(False)
-        Me.Tools2.PerformLayout()
+        Me.ToolsGroup.ResumeLayout(False)
+        Me.ToolsGroup.PerformLayout()
         Me.versionlabel.ResumeLayout(False)
         Me.versionlabel.PerformLayout()
         Me.ResumeLayout(False)
@@ -368,7 +368,7 @@ Partial Class Tools
     Friend WithEvents XMLExport As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents TXTImport As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents XbrlCSVConvert As Microsoft.Office.Tools.Ribbon.RibbonButton
-    Friend WithEvents Tools2 As Microsoft.Office.Tools.Ribbon.RibbonGroup
+    Friend WithEvents ToolsGroup As Microsoft.Office.Tools.Ribbon.RibbonGroup
     Friend WithEvents btnAbout As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents btnFileReportTool As Microsoft.Office.Tools.Ribbon.RibbonButton
     Friend WithEvents btnForeignImport As Microsoft.Office.Tools.Ribbon.RibbonButton
