@@ -114,15 +114,14 @@ L0:
     End Sub
 
     ''' <summary>
-    ''' Despite its name, this handles the values button and passes True. The formulas button's
-    ''' handler passes False.
+    ''' The values button passes True; the formulas button's handler passes False.
     ''' </summary>
-    Private Sub LoadXLSTemplate_Click_1(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles ImportXLSValues.Click
+    Private Sub ImportXLSValues_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles ImportXLSValues.Click
         Import_Excel(True)
 
     End Sub
 
-    Private Sub ImportXLSValues_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles ImportXLSFormulas.Click
+    Private Sub ImportXLSFormulas_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles ImportXLSFormulas.Click
         Import_Excel(False)
     End Sub
 
@@ -172,7 +171,7 @@ L0:
 
     End Sub
 
-    Private Sub Button1_Click_1(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles XMLExport.Click
+    Private Sub XMLExport_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles XMLExport.Click
         Custom_Conversions.CreateSchemaA()
     End Sub
 
@@ -187,7 +186,7 @@ L0:
 
     End Sub
 
-    Private Sub Button1_Click_2(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles XbrlCSVConvert.Click
+    Private Sub XbrlCSVConvert_Click(ByVal sender As System.Object, ByVal e As Microsoft.Office.Tools.Ribbon.RibbonControlEventArgs) Handles XbrlCSVConvert.Click
         Dim ConvertCSV As New Task(AddressOf API_Functions.ConvertToXBRLCSV)
         ConvertCSV.Start()
     End Sub
