@@ -32,9 +32,9 @@ Partial Module API_Functions
         ' Report name is the schemaRef file name up to its first dot, uppercased, e.g.
         ' ".../corep_of.xsd" gives "COREP_OF".
         Dim report = Split(Path.GetFileName(xdoc.SelectSingleNode("//link:schemaRef", nsm).Attributes("xlink:href").InnerText), ".")(0).ToUpper
-        Dim reffboekdate = xdoc.SelectSingleNode("//xbrli:instant", nsm).InnerText
+        Dim refperiod = xdoc.SelectSingleNode("//xbrli:instant", nsm).InnerText
 
-        Dim reportfolder As String = entity & "." & report & "." & reffboekdate
+        Dim reportfolder As String = entity & "." & report & "." & refperiod
         ' Rejects any name with path separators or other invalid characters. If identifier, report
         ' and period are all empty the name is "..", which would point at the parent folder, so
         ' all-dot names are rejected too.
@@ -44,26 +44,26 @@ Partial Module API_Functions
 
         Dim xbrlfolderinfo As New DirectoryInfo(href & "/XBRL/")
 
-        If Not New DirectoryInfo(href & "\XBRL\" & entity & "." & report & "." & reffboekdate).Exists Then
-            xbrlfolderinfo.CreateSubdirectory(entity & "." & report & "." & reffboekdate)
+        If Not New DirectoryInfo(href & "\XBRL\" & entity & "." & report & "." & refperiod).Exists Then
+            xbrlfolderinfo.CreateSubdirectory(entity & "." & report & "." & refperiod)
         End If
 
-        xbrlfolderinfo = New DirectoryInfo(href & "\XBRL\" & entity & "." & report & "." & reffboekdate & "\")
+        xbrlfolderinfo = New DirectoryInfo(href & "\XBRL\" & entity & "." & report & "." & refperiod & "\")
 
         ' A fresh id per upload keeps earlier uploads of the same report, and the status entry
         ' refers to the stored file by this id.
         Dim xbrlid = System.Guid.NewGuid.ToString
-        xdoc.Save(href & "\XBRL\" & entity & "." & report & "." & reffboekdate & "\" & xbrlid & ".xbrl")
+        xdoc.Save(href & "\XBRL\" & entity & "." & report & "." & refperiod & "\" & xbrlid & ".xbrl")
         ' Append mode on a new id simply creates the file.
-        Dim objwriter As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(href & "\XBRL\" & entity & "." & report & "." & reffboekdate & "\" & xbrlid & ".xbrl.html", True)
+        Dim objwriter As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(href & "\XBRL\" & entity & "." & report & "." & refperiod & "\" & xbrlid & ".xbrl.html", True)
         objwriter.WriteLine(htmlfile)
         objwriter.Close()
 
-        Dim statusscrivens As String
+        Dim statusdescription As String
         If valid Then
-            statusscrivens = "Geupload - Valide"
+            statusdescription = "Geupload - Valide"
         Else
-            statusscrivens = "Geupload - Niet valide"
+            statusdescription = "Geupload - Niet valide"
         End If
 
         Dim date_time As String = DateTime.Now.ToString("yyyy-MM-dd HH:mm")
@@ -73,12 +73,12 @@ Partial Module API_Functions
         ' CreateStatusNode so later entries look the same.
         Dim statuslijstcontent = "<statuslijst><status>" _
                                      & "<timestamp>" & date_time & "</timestamp>" _
-                                     & "<omschrijving>" & statusscrivens & "</omschrijving>" _
+                                     & "<omschrijving>" & statusdescription & "</omschrijving>" _
                                      & "<gebruiker>" & username & "</gebruiker>" _
                                      & "<xbrlid>" & xbrlid & "</xbrlid>" _
                                      & "</status></statuslijst>"
 
-        Dim xmlstatusfile As String = href & "\XBRL\" & entity & "." & report & "." & reffboekdate & "\" & entity & "." & report & "." & reffboekdate & ".xml"
+        Dim xmlstatusfile As String = href & "\XBRL\" & entity & "." & report & "." & refperiod & "\" & entity & "." & report & "." & refperiod & ".xml"
         If System.IO.File.Exists(xmlstatusfile) Then
 
             ' The report has already been saved, so this XmlDocument can be reused. Loading the
@@ -87,7 +87,7 @@ Partial Module API_Functions
             xdoc.Load(xmlstatusfile)
             ' The node has to be created by the status document it is appended to. A node owned by
             ' another XmlDocument cannot be appended.
-            Dim statuscon As XmlNode = CreateStatusNode(statusscrivens, xdoc, xbrlid)
+            Dim statuscon As XmlNode = CreateStatusNode(statusdescription, xdoc, xbrlid)
             xdoc.DocumentElement.AppendChild(statuscon)
             xdoc.Save(xmlstatusfile)
 

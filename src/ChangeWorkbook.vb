@@ -55,7 +55,7 @@ CreateSheet:
 		'Variables
 		Dim Lc, Lr, Ck, Cp, Cs As Long
 		Dim wsl As Worksheet
-		Dim tbaa(100) As String
+		Dim TagArray(100) As String
 		Dim x As Long
 		If cl Is Nothing Then cl = oxlApp.ActiveCell
 1:
@@ -87,7 +87,7 @@ CreateSheet:
 		Cp = wsl.Cells(Lr, wsl.Columns.Count).End(XlDirection.xlToLeft).column
 		For Lc = 1 To Cp
 			If Left(wsl.Cells(Lr, Lc).Value, Len(wsl.Name)) = wsl.Name Then
-				tbaa(x) = wsl.Cells(Lr, Lc).Value
+				TagArray(x) = wsl.Cells(Lr, Lc).Value
 				x = x + 1
 			End If
 		Next
@@ -103,13 +103,13 @@ CreateSheet:
 		oxlApp.CutCopyMode = 0
 
 		x = 0
-		Do Until tbaa(x) = ""
+		Do Until TagArray(x) = ""
 6:
 			' Lc is Cp + 1 after the loop above, so every tag column is checked. Only cells in the
 			' .TL or .TLC range of a tag have their value copied down.
 			For Lr = 1 To CInt(Ln)
 				For Ck = 1 To Lc
-					If Not oxlApp.Intersect(wsl.Cells(Cs, Ck), wsl.Range(tbaa(x) & ".TL")) Is Nothing Or Not oxlApp.Intersect(wsl.Cells(Cs, Ck), wsl.Range(tbaa(x) & ".TLC")) Is Nothing Then
+					If Not oxlApp.Intersect(wsl.Cells(Cs, Ck), wsl.Range(TagArray(x) & ".TL")) Is Nothing Or Not oxlApp.Intersect(wsl.Cells(Cs, Ck), wsl.Range(TagArray(x) & ".TLC")) Is Nothing Then
 						wsl.Cells(Cs + Lr, Ck).Value = wsl.Cells(Cs, Ck).Value
 					End If
 				Next
@@ -131,7 +131,7 @@ ErrorHandler:
 	Sub AddColumns(Optional ByVal cl As Range = Nothing, Optional ByVal Ln As String = "")
 		On Error GoTo ErrorHandler
 		'Variables
-		Dim Ck_end, Cc_0_col, Cc_end_all, Cc_0_row, Cc_end, Cc_begin_all As Long
+		Dim Ck_end, Cc_0_col, Cc_begin_row, Cc_0_row, Cc_end, Cc_begin_all As Long
 		Dim ws As Worksheet
 		Dim TagArray(100) As String
 		Dim h As Long
@@ -141,7 +141,7 @@ ErrorHandler:
 1:
 		ws = cl.Parent
 		Cc_begin_all = cl.Column
-		Cc_end_all = cl.Row
+		Cc_begin_row = cl.Row
 2:
 		If Ln = "" Then
 			Ln = InputBox("How many lines need to be inserted?", "Insert Lines", 1)
@@ -152,7 +152,7 @@ ErrorHandler:
 		End If
 3:
 		'one for all
-		Cc_0_row = Cc_end_all
+		Cc_0_row = Cc_begin_row
 		' Tags here are matched on the sheet name's first word only.
 		Do Until Left(ws.Cells(Cc_0_row, 1).Value, Len(Split(ws.Name, " ")(0))) = Split(ws.Name, " ")(0) Or Cc_0_row <= 1
 			Cc_0_row = Cc_0_row - 1

@@ -19,7 +19,7 @@ Module Clear_Data
         Dim counter As Long
         On Error GoTo err_
 
-        Dim deltarift As Long
+        Dim sheetcount As Long
         Dim PB As New Progress
         Dim r As Excel.Range
         Dim hit As Boolean
@@ -37,8 +37,8 @@ Module Clear_Data
             oxlApp.DisplayAlerts = False
             oxlApp.Calculation = Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationManual
 
-            deltarift = twb.Sheets.Count
-            PB.ProgressBar1.Maximum = deltarift
+            sheetcount = twb.Sheets.Count
+            PB.ProgressBar1.Maximum = sheetcount
             PB.Show()
 
             For Each s In twb.Sheets

@@ -571,7 +571,7 @@ Module Custom_Conversions
         Dim addrows As Boolean
         Dim datacell As Excel.Range
         Dim datacellend As Excel.Range
-        Dim updatedfiles As New Text.StringBuilder
+        Dim importerrors As New Text.StringBuilder
         Dim dialog As New OpenFileDialog
         With dialog
             .Filter = "Text files (*.txt) | *.txt"
@@ -876,7 +876,7 @@ Module Custom_Conversions
                                                 Catch ex As Exception
                                                     ' A formula that cannot be extended is logged and
                                                     ' left as it was; the import carries on.
-                                                    updatedfiles.Append("Could not update formula in " & rng.Parent.name & "!" & rng.Address(ReferenceStyle:=Excel.XlReferenceStyle.xlA1) & ": " & ex.Message & vbNewLine)
+                                                    importerrors.Append("Could not update formula in " & rng.Parent.name & "!" & rng.Address(ReferenceStyle:=Excel.XlReferenceStyle.xlA1) & ": " & ex.Message & vbNewLine)
                                                 End Try
                                             End If
                                         End If
@@ -893,19 +893,19 @@ Module Custom_Conversions
                                 If tablerange.ValueRange.Cells(posrownumber + 1, poscolumnnumber + 1).interior.pattern = Excel.XlPattern.xlPatternNone Or (tablerange.ValueRange.Cells(posrownumber + 1, poscolumnnumber + 1).interior.pattern = Excel.XlPattern.xlPatternSolid And tablerange.ValueRange.Cells(posrownumber + 1, poscolumnnumber + 1).interior.color = RGB(255, 255, 255)) Then
                                     tablerange.ValueRange.Cells(posrownumber + 1, poscolumnnumber + 1).value = di.value
                                 Else
-                                    updatedfiles.Append("Value " & di.value & " not inserted in cell " & tablerange.ValueRange.Parent.name & "!" & tablerange.ValueRange.Cells(posrownumber + 1, poscolumnnumber + 1).address & ": cell is forbidden." & vbNewLine)
+                                    importerrors.Append("Value " & di.value & " not inserted in cell " & tablerange.ValueRange.Parent.name & "!" & tablerange.ValueRange.Cells(posrownumber + 1, poscolumnnumber + 1).address & ": cell is forbidden." & vbNewLine)
                                 End If
                             Else
-                                updatedfiles.Append("Could not find cell for dataline with value " & di.value & " on row " & di.rowcode & " and column " & di.country & di.columncode & " in table " & t.tablename & " with currency " & t.currency & vbNewLine)
+                                importerrors.Append("Could not find cell for dataline with value " & di.value & " on row " & di.rowcode & " and column " & di.country & di.columncode & " in table " & t.tablename & " with currency " & t.currency & vbNewLine)
                             End If
 
                         Next
                     Else
-                        updatedfiles.Append("Could not find tablerange " & t.tablename & " with currency " & t.currency & vbNewLine)
+                        importerrors.Append("Could not find tablerange " & t.tablename & " with currency " & t.currency & vbNewLine)
                     End If
 
                 Catch ex As Exception
-                    updatedfiles.Append("Could not find tablerange " & t.tablename & " with currency " & t.currency & ": " & ex.Message & vbNewLine)
+                    importerrors.Append("Could not find tablerange " & t.tablename & " with currency " & t.currency & ": " & ex.Message & vbNewLine)
                 End Try
 
             Next
@@ -914,7 +914,7 @@ Module Custom_Conversions
         xlapp.EnableEvents = True
         xlapp.ScreenUpdating = True
 
-        SaveErrors(wb, updatedfiles.ToString)
+        SaveErrors(wb, importerrors.ToString)
         MsgBox("Importing finished.")
 
     End Sub

@@ -163,8 +163,8 @@ Finally1:
     Public Function TransferDataNormal(ByVal wbt As Excel.Workbook, ByVal wb As Excel.Workbook, Optional vals As Boolean = False) As XBRLData
         'Purpose: Transfers data from normal dornelor XBRL reporting files
         Dim TargetRange As Excel.Range = Nothing
-        Dim ws As Excel.Worksheet, twb As Excel.Worksheet
-        Dim rPattern As String, conceptcol As String, rangelb As String
+        Dim ws As Excel.Worksheet, tws As Excel.Worksheet
+        Dim rPattern As String, tag As String, rangelb As String
         Dim s(100) As String
         Dim rn As Excel.Name
         '   the table attributes start here
@@ -174,7 +174,7 @@ Finally1:
         Dim EndRow As Long
         Dim BeginCol As Long, EndCol As Long, types As Long
         Dim SourceRangeString As String
-        Dim r As Long, c As Long, eventvalue As String, namedrange As String = ""
+        Dim r As Long, c As Long, cellvalue As String, namedrange As String = ""
         Dim addfinds As String
         Dim toadd As Fact
         Dim tabletoadd As Table
@@ -185,7 +185,7 @@ Finally1:
         Dim dimencol As Long
         Dim tagCell As Excel.Range
 
-        Dim ramount As Long, atypes As Long
+        Dim ramount As Long, documentcol As Long
         Dim xbrlToAdd As XBRLData
         xbrlToAdd = New XBRLData()
         xbrlToAdd.tables = New List(Of Table)
@@ -194,7 +194,7 @@ Finally1:
 
         Try
             ws = wb.Sheets("General Data")
-            twb = wbt.Sheets("General Data")
+            tws = wbt.Sheets("General Data")
         Catch
 
         End Try
@@ -207,8 +207,8 @@ Finally1:
                     ' These names are scoped to the sheet, so the part after "!" addresses the
                     ' same cell in both workbooks. Template cells in hidden columns and the
                     ' PP_Taxonomy cell keep their values.
-                    If Not twb.Range(Split(rn.Name, "!")(1)).EntireColumn.Hidden And InStr(rn.Name, "PP_Taxonomy") = 0 Then
-                        twb.Range(Split(rn.Name, "!")(1)).Value = ws.Range(Split(rn.Name, "!")(1)).Value
+                    If Not tws.Range(Split(rn.Name, "!")(1)).EntireColumn.Hidden And InStr(rn.Name, "PP_Taxonomy") = 0 Then
+                        tws.Range(Split(rn.Name, "!")(1)).Value = ws.Range(Split(rn.Name, "!")(1)).Value
                     End If
                 Catch
 
@@ -257,31 +257,31 @@ Finally1:
                     wsn = Nothing
 
                     '   process each template item (tables and rows)
-                    atypes = 1
+                    documentcol = 1
 
                     'Added for Dimensions
-                    Do While ws.Range(ws.Cells(1, atypes), ws.Cells(Math.Min(ws.UsedRange.Rows.Count + 10, ws.Rows.Count), Math.Min(ws.UsedRange.Columns.Count + 10, ws.Columns.Count))).Find(What:="/*{*}", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns) IsNot Nothing
+                    Do While ws.Range(ws.Cells(1, documentcol), ws.Cells(Math.Min(ws.UsedRange.Rows.Count + 10, ws.Rows.Count), Math.Min(ws.UsedRange.Columns.Count + 10, ws.Columns.Count))).Find(What:="/*{*}", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns) IsNot Nothing
                         cdimvalueaxisrow = 0
                         ac = 0
 
                         ' j is moved inside the loop to each tag's row, so this walks tag by tag
                         ' rather than row by row.
                         For j = 1 To ws.UsedRange.Rows.Count
-                            If ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count), ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns) IsNot Nothing Then
-                                If (ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column > cdimvalueaxisrow) Then
-                                    cdimvalueaxisrow = ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column
+                            If ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count), ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns) IsNot Nothing Then
+                                If (ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column > cdimvalueaxisrow) Then
+                                    cdimvalueaxisrow = ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column
                                     dimencol = j
                                 End If
-                                conceptcol = ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Value
-                                j = ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Row
+                                tag = ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Value
+                                j = ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Row
 
                                 '   process the row or table depending on the command
-                                If Left(conceptcol, 2) <> "//" Then
-                                    If InStr(1, conceptcol, "Rows") > 0 Then
+                                If Left(tag, 2) <> "//" Then
+                                    If InStr(1, tag, "Rows") > 0 Then
 
                                         ' "/Name Rows{5}" gives the table name "Name". The number
                                         ' in braces is a column.
-                                        rPattern = Split(Split(conceptcol, "/")(1), " Rows")(0)
+                                        rPattern = Split(Split(tag, "/")(1), " Rows")(0)
                                         'INITIALIZE A NEW TABLE
                                         If rPattern <> "" Then
                                             ' A preceding Table tag leaves TargetRange set, so its
@@ -291,24 +291,24 @@ Finally1:
                                                 tabletoadd.tableName = rPattern
                                             End If
                                             tabletoadd.items = New List(Of Fact)
-                                            EndRow = CInt(Split(Split(conceptcol, "{")(1), "}")(0))
-                                            addfinds = ws.Range(ws.Cells(j, atypes), ws.Cells(j, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(conceptcol).Offset(0, 1).Value
+                                            EndRow = CInt(Split(Split(tag, "{")(1), "}")(0))
+                                            addfinds = ws.Range(ws.Cells(j, documentcol), ws.Cells(j, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(tag).Offset(0, 1).Value
                                             EndCol = CInt(Split(Split(addfinds, "{")(1), "}")(0))
-                                            sourcerange = GetSourceRange(conceptcol, j, atypes, ws)
+                                            sourcerange = GetSourceRange(tag, j, documentcol, ws)
                                             For r = 1 To sourcerange.valueRange.Rows.Count
                                                 For c = 1 To sourcerange.valueRange.Columns.Count
                                                     If vals Then
-                                                        eventvalue = sourcerange.valueRange.Cells(r, c).value
+                                                        cellvalue = sourcerange.valueRange.Cells(r, c).value
                                                     Else
-                                                        eventvalue = sourcerange.valueRange.Cells(r, c).formula
+                                                        cellvalue = sourcerange.valueRange.Cells(r, c).formula
                                                     End If
                                                     ' Empty cells produce no fact. vals chooses computed
                                                     ' values over formulas.
-                                                    If eventvalue <> "" Then
+                                                    If cellvalue <> "" Then
                                                         toadd = New Fact With {
                                                             .columnHeader = sourcerange.columnRange.Cells(1, c).value,
                                                             .columnId = c,
-                                                            .value = eventvalue,
+                                                            .value = cellvalue,
                                                             .rowId = r
                                                         }
 
@@ -339,20 +339,20 @@ Finally1:
                                         Else
 
                                         End If
-                                    ElseIf InStr(1, conceptcol, "Table", CompareMethod.Text) > 0 Then  'PROCESS THE TABLE
-                                        rPattern = Split(Split(conceptcol, "/")(1), " Table")(0)
+                                    ElseIf InStr(1, tag, "Table", CompareMethod.Text) > 0 Then  'PROCESS THE TABLE
+                                        rPattern = Split(Split(tag, "/")(1), " Table")(0)
 
                                         tabletoadd = New Table
                                         tabletoadd.tableName = rPattern
                                         tabletoadd.dimensions = New List(Of DimensionValue)
-                                        dimrow = Split(Split(conceptcol, "{")(1), "}")(0)
+                                        dimrow = Split(Split(tag, "{")(1), "}")(0)
                                         datarow = j
                                         ' If the tag right of the Table tag is already a "//"
                                         ' marker, the table has one dimension. Its value sits in
                                         ' the column named in that marker's braces.
-                                        If Left(ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Offset(0, 1).Value, 2) = "//" Then
+                                        If Left(ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Offset(0, 1).Value, 2) = "//" Then
                                             'Get the data row which is the next in line after the current dimension row
-                                            Dim data1row As Long = CLng(Split(Split(ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Offset(0, 1).Value, "{")(1), "}")(0))
+                                            Dim data1row As Long = CLng(Split(Split(ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Offset(0, 1).Value, "{")(1), "}")(0))
                                             dimValue = New DimensionValue With {
                                                 .label = ws.Cells(datarow, dimrow).value,
                                                 .name = ws.Cells(datarow, dimrow).value,
@@ -363,7 +363,7 @@ Finally1:
                                             ' Otherwise each row down to the closing marker adds
                                             ' one dimension, with its name in column dimrow and
                                             ' its value in the next column.
-                                            Do While ws.Range(ws.Cells(datarow, atypes), ws.Cells(datarow, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find("/" & Split(conceptcol, "@")(0)) Is Nothing
+                                            Do While ws.Range(ws.Cells(datarow, documentcol), ws.Cells(datarow, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find("/" & Split(tag, "@")(0)) Is Nothing
                                                 dimValue = New DimensionValue With {
                                                     .name = ws.Cells(datarow, dimrow).value,
                                                     .label = ws.Cells(datarow, dimrow).value,
@@ -377,7 +377,7 @@ Finally1:
                                         TargetRange = ws.Range(ws.Cells(j, dimrow + tableattstartrow), ws.Cells(datarow, dimrow + 1))
                                         ' Stops one row above the matching Rows tag so the For
                                         ' step lands on it next.
-                                        j = ws.Range(ws.Cells(j, atypes), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/" & rPattern & " Rows*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Row - 1
+                                        j = ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/" & rPattern & " Rows*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Row - 1
 
                                     Else
                                         'Do Nothing
@@ -388,7 +388,7 @@ Finally1:
 
                             End If
                         Next
-                        atypes = ws.Range(ws.Cells(1, atypes), ws.Cells(ws.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 3, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column + 3
+                        documentcol = ws.Range(ws.Cells(1, documentcol), ws.Cells(ws.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 3, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column + 3
                     Loop
 
                 End If
