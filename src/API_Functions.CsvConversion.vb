@@ -290,8 +290,7 @@ Partial Module API_Functions
                 ' with Nothing appends it.
                 newHtml.SelectSingleNode("//*[local-name()='body']").InsertBefore(errorPanel, newHtml.SelectSingleNode("//*[local-name()='body']").ChildNodes(0))
             End If
-            Dim newHtmlstring As String = newHtml.OuterXml
-            ChangeHTMLString = newHtmlstring
+            ChangeHTMLString = newHtml.OuterXml
         Catch ex As Exception
             ChangeHTMLString = htmlstring
         End Try

@@ -13,7 +13,7 @@ Partial Module API_Functions
         Dim srcApp As Excel.Application
         Dim overWrite As Boolean
 
-        srcWb = CType(ws.Parent, Excel.Workbook)
+        srcWb = ws.Parent
         srcApp = srcWb.Application
         Try
             srcApp.EnableEvents = True

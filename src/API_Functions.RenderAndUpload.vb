@@ -283,9 +283,7 @@ Partial Module API_Functions
 
             Dim connection3 = ApiConnection(XBRL_link, "/api/render/" & id & "/report", "GET", Nothing, "")
             Dim jsonversion = connection3.Content.ReadAsStringAsync().Result
-            Dim newT As Object = JsonConvert.DeserializeObject(Of XBRLData)(jsonversion)
-
-            AddDataToFile(newT, False)
+            AddDataToFile(JsonConvert.DeserializeObject(Of XBRLData)(jsonversion), False)
         Catch ex As Exception
             ' Unlike Render, failures are shown here and not passed to the caller.
             MsgBox(ex.Message)
@@ -421,9 +419,7 @@ Partial Module API_Functions
 
             Dim connection3 = ApiConnection(XBRL_link, "/api/render/" & id & "/report", "GET", Nothing, "")
             Dim jsonversion = connection3.Content.ReadAsStringAsync().Result
-            Dim newT As Object = JsonConvert.DeserializeObject(Of XBRLData)(jsonversion)
-
-            Return newT
+            Return JsonConvert.DeserializeObject(Of XBRLData)(jsonversion)
 
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -469,7 +465,7 @@ Partial Module API_Functions
 
             Dim connection3 = ApiConnection(XBRL_link, "/api/render/" & id & "/report", "GET", Nothing, "")
             Dim jsonversion = connection3.Content.ReadAsStringAsync().Result
-            Dim newT As Object = JsonConvert.DeserializeObject(Of XBRLData)(jsonversion)
+            Dim newT = JsonConvert.DeserializeObject(Of XBRLData)(jsonversion)
 
 
             app.StatusBar = ""

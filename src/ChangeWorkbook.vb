@@ -77,7 +77,6 @@ CreateSheet:
 		Do Until Left(wsl.Cells(Lr, 1).Value, Len(wsl.Name)) = wsl.Name Or Lr <= 1
 			Lr = Lr - 1
 		Loop
-		Lc = Lc
 4:
 		Do Until Left(wsl.Cells(Lr, Lc).Value, Len(wsl.Name)) = wsl.Name Or Lc <= 1
 			Lc = Lc - 1

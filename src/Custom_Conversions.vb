@@ -233,9 +233,6 @@ Module Custom_Conversions
         Dim xlapp As Excel.Application = Globals.ThisAddIn.Application
         Dim wb As Excel.Workbook = xlapp.ActiveWorkbook
 
-        Dim dummydoc As New Xml.XmlDocument
-        Dim dummyns As Xml.XmlNamespaceManager = GetNSString(dummydoc)
-
         Dim exportdocument As Xml.XmlDocument
         exportdocument = CreateSchemaAXML(wb)
 
@@ -261,7 +258,7 @@ Module Custom_Conversions
         dnode.AppendChild(xmldoc.CreateComment("Created by DorneLor NL"))
 
         dnode.AppendChild(CreateAdministrationNode(wb.Sheets("General Data"), xmldoc))
-        Dim reportnode As Xml.XmlNode = dnode.AppendChild(CreateReportNode(wb, xmldoc))
+        dnode.AppendChild(CreateReportNode(wb, xmldoc))
         xmldoc.AppendChild(dnode)
 
         Return xmldoc
@@ -1018,7 +1015,6 @@ Module Custom_Conversions
         Dim datacellend As Excel.Range
         Dim i As Long = 1
         Dim lastdata As Long
-        Dim c As XMLDataRange
 
         For Each ws In wb.Worksheets
             xlapp.StatusBar = "Clearing sheet " & ws.name & "..."
@@ -1036,7 +1032,7 @@ Module Custom_Conversions
                         datacellend = ws.UsedRange.Find("//DATA", ws.Cells(i, 1))
                         If datacell IsNot Nothing And datacell.Row > i Then
                             ' Called for its clearing; the returned range is not used.
-                            c = GetXMLRange(datacell, datacellend, ws, True)
+                            GetXMLRange(datacell, datacellend, ws, True)
                         End If
                         i = lastdata
                     Else

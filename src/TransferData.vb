@@ -397,11 +397,8 @@ fout:
                     Array.Clear(tmp, 0, 101)
                     actie = Nothing
                     wsn = Nothing
-                    actie = Nothing
-                    wsn = Nothing
                 End If
-                Dim foutmelding As String = Err.Description
-                MsgBox(foutmelding)
+                MsgBox(Err.Description)
                 Debug.WriteLine("Error with " & template & cellval & Naam_sheet, vel & Err.Description)
                 earr = earr & ws.Name & vbNewLine
                 Err.Clear()
@@ -599,11 +596,11 @@ fout:
                             iname = start_row
                             redo = False
 
-                            cnt = CType(Split(Split(CType(ws.Cells(start_row, 1).EntireRow.find(SH & template, , Excel.XlFindLookIn.xlValues).value, String), "{")(1), "}")(0), Integer)
+                            cnt = CType(Split(Split(ws.Cells(start_row, 1).EntireRow.find(SH & template, , Excel.XlFindLookIn.xlValues).value, "{")(1), "}")(0), Integer)
                             ' aantal comes from the cell matching SH, the template and "* value",
                             ' where Find treats * as a wildcard. It is the column the table labels
                             ' are written to.
-                            aantal = CType(Split(Split(CType(ws.Cells(start_row, 1).EntireRow.find(SH & template & "* value", , Excel.XlFindLookIn.xlValues).value, String), "{")(1), "}")(0), Integer)
+                            aantal = CType(Split(Split(ws.Cells(start_row, 1).EntireRow.find(SH & template & "* value", , Excel.XlFindLookIn.xlValues).value, "{")(1), "}")(0), Integer)
                             Do While ws.Cells(iname, 1).EntireRow.find(SH & SH) Is Nothing
 
 
@@ -785,13 +782,13 @@ fout:
                         For startY = 0 To rij.Rows.Count - lastY - 100 Step 100
                             ' Formula strings are written as they stand, so A1 references keep
                             ' their literal addresses.
-                            ws.Range(ws.Cells(iname + startY - 1, 1), ws.Cells(iname + (startY + 100) - 2, templaterange)).Formula = rij.Rows(CType(startY + 1, String) & ":" & CType(startY + 100, String)).formula
+                            ws.Range(ws.Cells(iname + startY - 1, 1), ws.Cells(iname + (startY + 100) - 2, templaterange)).Formula = rij.Rows(startY + 1 & ":" & startY + 100).formula
                             GC.Collect()
 
                         Next
                     End If
 
-                    ws.Range(ws.Cells(iname + startY - 1, 1), ws.Cells(iname + rij.Rows.Count - 2, templaterange)).Formula = rij.Rows(CType(startY + 1, String) & ":" & CType(rij.Rows.Count, String)).formula
+                    ws.Range(ws.Cells(iname + startY - 1, 1), ws.Cells(iname + rij.Rows.Count - 2, templaterange)).Formula = rij.Rows(startY + 1 & ":" & rij.Rows.Count).formula
                     GC.Collect()
 
                     ws.Protect()

@@ -267,7 +267,7 @@ Finally1:
                         ' j is moved inside the loop to each tag's row, so this walks tag by tag
                         ' rather than row by row.
                         For j = 1 To ws.UsedRange.Rows.Count
-                            If ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count), ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns) IsNot Nothing Then
+                            If ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns) IsNot Nothing Then
                                 If (ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column > cdimvalueaxisrow) Then
                                     cdimvalueaxisrow = ws.Range(ws.Cells(j, documentcol), ws.Cells(ws.UsedRange.Rows.Count, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(What:="/*{", LookIn:=Excel.XlFindLookIn.xlValues, SearchOrder:=Excel.XlSearchOrder.xlByColumns).Column
                                     dimencol = j
@@ -509,9 +509,7 @@ Finally1:
             Do While (CStr(ws.Cells(r1, dimrow).value) = "" Or Not IsNumeric(Replace(Replace(Replace(Replace(Replace(CStr(ws.Cells(r1, dimrow).value), "ER", ""), "EC", ""), "R", ""), "C", ""), "Z", ""))) And r1 <= r - 1
                 r1 += 1
             Loop
-            Dim rowheaderRange As Excel.Range = ws.Range(ws.Cells(r1, dimrow), ws.Cells(r, dimrow))
-
-            result.rowRange = rowheaderRange
+            result.rowRange = ws.Range(ws.Cells(r1, dimrow), ws.Cells(r, dimrow))
         Else
             ' With no row-header column, the values start on the row under the tag.
             r1 = i + 1
@@ -523,9 +521,7 @@ Finally1:
         Do While CStr(ws.Cells(i, c).value) = "" And c < EndCol - 1
             c += 1
         Loop
-        Dim columnheaderRngeLabel As Excel.Range = ws.Range(ws.Cells(i, c), ws.Cells(i, EndCol))
-
-        result.columnRange = columnheaderRngeLabel
+        result.columnRange = ws.Range(ws.Cells(i, c), ws.Cells(i, EndCol))
         ' The value range includes the closing marker's own row.
         result.valueRange = ws.Range(ws.Cells(r1, c), ws.Cells(r, EndCol))
         Return result
