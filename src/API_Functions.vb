@@ -50,7 +50,7 @@ Partial Module API_Functions
 
                     ' A rejected login wipes the stored username and password, so the next
                     ' CheckCredentials opens the Login form again.
-                    If xmlhttp.Status <> 200 Then
+                    If xmlhttp.Status <> HttpStatusCode.OK Then
                         MsgBox("Username or password not accepted", vbCritical, "Username/password error")
                         SaveSetting("PPTools", "Creds", "Username", "")
                         SaveSetting("PPTools", "Creds", "Password", "")

@@ -99,7 +99,7 @@ CreateSheet:
 		wsl.Range(wsl.Cells(cl.Row + 1, 1), wsl.Cells(cl.Row + Ln, 1)).EntireRow.Insert(XlInsertShiftDirection.xlShiftDown, XlInsertFormatOrigin.xlFormatFromLeftOrAbove)
 		cl.EntireRow.Copy()
 		wsl.Range(wsl.Cells(cl.Row + 1, 1), wsl.Cells(cl.Row + Ln, 1)).EntireRow.PasteSpecial(XlPasteType.xlPasteFormats, XlPasteSpecialOperation.xlPasteSpecialOperationNone)
-		oxlApp.CutCopyMode = 0
+		oxlApp.CutCopyMode = False
 
 		x = 0
 		Do Until TagArray(x) = ""
@@ -178,7 +178,7 @@ ErrorHandler:
 		ws.Cells(1, Cc_begin_all).EntireColumn.Copy()
 		ws.Range(ws.Cells(1, Cc_begin_all + 1), ws.Cells(1, Cc_begin_all + Ln)).EntireColumn.PasteSpecial(XlPasteType.xlPasteFormats, XlPasteSpecialOperation.xlPasteSpecialOperationNone)
 6:
-		oxlApp.CutCopyMode = 0
+		oxlApp.CutCopyMode = False
 		h = 0
 
 		Dim fix_ref As Range
@@ -223,7 +223,7 @@ ErrorHandler:
 		Array.Clear(TagArray, 0, TagArray.Length)
 		ws.Calculate()
 		ws.Protect()    'protect again the sheet
-		oxlApp.CutCopyMode = 0
+		oxlApp.CutCopyMode = False
 
 		Exit Sub
 ErrorHandler:

@@ -23,7 +23,7 @@ Module Clear_Data
         Dim PB As New Progress
         Dim r As Excel.Range
         Dim hit As Boolean
-        hit = 0
+        hit = False
         If msg = True Then
             If MsgBox("Are you sure you want to clear all the data from the file?",
                          vbYesNo) = vbYes Then
@@ -109,7 +109,7 @@ err_:
         Dim mergearea As Boolean
         Dim templel_1, templel_2, T, templc_1 As Long
         Dim r, tempr_1, r_merge As Excel.Range
-        mergearea = 0
+        mergearea = False
 
         ' The sheet must be unprotected before rows can be deleted or cells cleared.
         ws.Unprotect()
@@ -165,7 +165,7 @@ err_:
                             ' the others are cleared one by one.
                             For Each r_merge In r.Cells
                                 If r_merge.MergeCells Then
-                                    mergearea = 1
+                                    mergearea = True
                                     Exit For
                                 End If
                             Next

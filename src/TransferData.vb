@@ -341,7 +341,7 @@ Module TransferData
                                     If actie IsNot Nothing Then
                                         ' Cleared so the next block reads its own ZHI labels and
                                         ' can use a new sheet copy.
-                                        Array.Clear(tmp, 0, 101)
+                                        Array.Clear(tmp, 0, tmp.Length)
                                         actie = Nothing
                                         wsn = Nothing
                                     End If
@@ -394,7 +394,7 @@ fout:
             If Err.Description <> "" Then
                 If actie IsNot Nothing Then
 
-                    Array.Clear(tmp, 0, 101)
+                    Array.Clear(tmp, 0, tmp.Length)
                     actie = Nothing
                     wsn = Nothing
                 End If

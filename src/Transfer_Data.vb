@@ -405,7 +405,7 @@ Finally1:
             Next
 
             'Catch, used address instead of worksheet or the worksheet was protected
-            MsgBox("Error in " & ws.Name & " " & ex.Source & " " & stackLine & ": " & ex.Message & "." & Chr(13) & Chr(10) & "Please contact DorneLor for Support.")
+            MsgBox("Error in " & ws.Name & " " & ex.Source & " " & stackLine & ": " & ex.Message & "." & vbCrLf & "Please contact DorneLor for Support.")
         Finally
             ' The result is set in Finally, so tables read before an error still reach the
             ' template.
@@ -434,7 +434,7 @@ Finally1:
         ' Rewrites the end tag so its braces number is computed by COLUMN() of the new last
         ' column, and so follows later column inserts. For example, a range ending in column F
         ' with ln 2 makes it refer to column H.
-        rangelb.Formula = Split(rangelb.Formula, "{")(0) & "{"" & COLUMN(" & TargetRange.Cells(1, TargetRange.Columns.Count).Offset(0, ln).Address & ") & " & Chr(34) & "}" & Chr(34)
+        rangelb.Formula = Split(rangelb.Formula, "{")(0) & "{"" & COLUMN(" & TargetRange.Cells(1, TargetRange.Columns.Count).Offset(0, ln).Address & ") & " & ControlChars.Quote & "}" & ControlChars.Quote
         TargetRange.Parent.protect()
 
     End Sub
