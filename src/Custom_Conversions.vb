@@ -251,7 +251,7 @@ Module Custom_Conversions
         xmlnsmgr = New Xml.XmlNamespaceManager(xmldoc.NameTable)
 
         ' XmlDocument rejects a declaration placed after the root element, so it is appended
-        ' before the root at 219.
+        ' before the root.
         xmldoc.AppendChild(xmldoc.CreateXmlDeclaration("1.0", "UTF-8", "yes"))
 
         Dim dnode As Xml.XmlNode = xmldoc.CreateNode(Xml.XmlNodeType.Element, "DeclarationReport", "http://www.onegate.eu/2010-01-01")
@@ -373,8 +373,8 @@ Module Custom_Conversions
         Dim groupIds As Boolean
 
         If datacell IsNot Nothing Then
-            ' The JSON must start at the seventh character, as in /DATA {...}. The /DIM tags at
-            ' 380 and 551 start at the sixth.
+            ' The JSON must start at the seventh character, as in /DATA {...}. The /DIM tags read
+            ' in CreateDims and ImportSchemaAData start at the sixth.
             aTag = Newtonsoft.Json.JsonConvert.DeserializeObject(Of SchemaATag)(Mid(datacell.Value, 7))
             startrowcode = datacell.Row
             ' Rows is the column holding the row codes. Columns is first:last, for example 3:10
@@ -532,7 +532,7 @@ Module Custom_Conversions
 
     ''' <summary>
     ''' Maps the cell's NumberFormat to a value kind. Any unlisted format gives VALNUM, so a
-    ''' non-numeric value in such a cell fails in CDbl at 442.
+    ''' non-numeric value in such a cell fails in CDbl in CreateItem.
     ''' </summary>
     Public Function GetCellType(ByVal celltype As String, ByVal value As String) As String
         Select Case celltype
@@ -759,7 +759,7 @@ Module Custom_Conversions
                                     poscolumncount = -1
                                     ' The copy starts two rows above the value range so the
                                     ' tag-row header goes with the new column. Cells whose formula
-                                    ' starts with = or / are kept; the rest are cleared at 649.
+                                    ' starts with = or / are kept; the rest are cleared below.
                                     tablerange.ValueRange.Offset(-2, 0).Resize(tablerange.ValueRange.Rows.Count + 2, 1).Copy()
                                     ' While a copy is pending, Range.Insert inserts the copied
                                     ' cells rather than blank ones, so the new column arrives with
@@ -860,8 +860,8 @@ Module Custom_Conversions
                                                     Dim j As String = ""
                                                     ' Walks the formula's arguments until one has a
                                                     ' five-character header (two-letter country plus
-                                                    ' three-character code). The Mid(j, 3) at 721 keeps
-                                                    ' that code.
+                                                    ' three-character code). The Mid(j, 3) in the Match
+                                                    ' below keeps that code.
                                                     Do While Len(j) <> 5
                                                         Dim k As String = Split(Split(Split(rng.Formula, "(")(1), ")")(0), ",")(i)
                                                         j = xlsheet.Cells(tablerange.ColumnRange.Cells(1).Row, xlsheet.Range(k).Column).value
@@ -919,8 +919,8 @@ Module Custom_Conversions
 
     ''' <summary>
     ''' Returns minus the number of consecutive non-empty rows starting at r and going up. For
-    ''' example, a filled header row with two filled rows above it gives -3. The copy at 677 uses
-    ''' this to take the header rows along.
+    ''' example, a filled header row with two filled rows above it gives -3. ImportSchemaAData's
+    ''' copy of a country group uses this to take the header rows along.
     ''' </summary>
     Public Function FindOffset(ByVal r As Excel.Range) As Long
         Dim xlapp As Excel.Application = Globals.ThisAddIn.Application
@@ -1146,7 +1146,7 @@ Module Custom_Conversions
         Dim measureunitnames = extnodes.Select(Function(x) x.Value.Split(":").Last).Distinct
         Dim rootunitrefname = unitnodes.FirstOrDefault
         If rootunitrefname Is Nothing Then
-            ' XDocument.ToString leaves out the XML declaration, here and at 989.
+            ' XDocument.ToString leaves out the XML declaration, here and at the end.
             Return xdoc.ToString
         End If
         Dim contextuidList As New Dictionary(Of String, String)
