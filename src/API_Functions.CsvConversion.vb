@@ -14,8 +14,6 @@ Partial Module API_Functions
         Dim ExcelApp As Excel.Application = Globals.ThisAddIn.Application
         Dim workbook = ExcelApp.ActiveWorkbook
         Dim ExportToCSV As Boolean = True
-        Dim Errors(,) As String
-        ReDim Errors(1, 0)
         Dim statusURL As String
         Dim resultCollection As String
         Dim Errortext As String

@@ -164,28 +164,24 @@ Finally1:
         'Purpose: Transfers data from normal dornelor XBRL reporting files
         Dim TargetRange As Excel.Range = Nothing
         Dim ws As Excel.Worksheet, tws As Excel.Worksheet
-        Dim rPattern As String, tag As String, rangelb As String
-        Dim s(100) As String
+        Dim rPattern As String, tag As String
         Dim rn As Excel.Name
         '   the table attributes start here
         Dim tableattstartrow As Long, cdimvalueaxisrow As Long
-        Dim pc As Progress = New Progress
         Dim dimrow As Integer
         Dim EndRow As Long
-        Dim BeginCol As Long, EndCol As Long, types As Long
-        Dim SourceRangeString As String
-        Dim r As Long, c As Long, cellvalue As String, namedrange As String = ""
+        Dim BeginCol As Long, EndCol As Long
+        Dim r As Long, c As Long, cellvalue As String
         Dim addfinds As String
         Dim toadd As Fact
         Dim tabletoadd As Table
         Dim sourcerange As TableRange
         Dim datarow As Long
-        Dim datacol As Long
         Dim dimValue As DimensionValue
         Dim dimencol As Long
         Dim tagCell As Excel.Range
 
-        Dim ramount As Long, documentcol As Long
+        Dim documentcol As Long
         Dim xbrlToAdd As XBRLData
         xbrlToAdd = New XBRLData()
         xbrlToAdd.tables = New List(Of Table)
@@ -485,7 +481,6 @@ Finally1:
         Dim addfinds As String
         Dim r As Long = i
 
-        Dim col_letters As String
         'GET END COL
         Do While ws.Range(ws.Cells(r, w), ws.Cells(r, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find("/" & Split(tag, "@")(0)) Is Nothing
             r += 1
