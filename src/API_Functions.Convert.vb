@@ -28,9 +28,9 @@ Partial Module API_Functions
             Dim multiContent = New MultipartFormDataContent
             Dim FileToConvert() As Byte = File.ReadAllBytes(XBRLExcelfile)
             multiContent.Add(New ByteArrayContent(FileToConvert, 0, FileToConvert.Length), "xlsx", Path.GetFileName(XBRLExcelfile))
-            Dim statusURL As String = ApiConnection(XBRL_link, "/api/conversion/convert", "POST", multiContent, "").Content.ReadAsStringAsync.Result
-            If Status_loop(XBRL_link, "/api/conversion/" & statusURL & "/status", "Waiting for XBRL conversion", "Your XBRL Conversion timed out.", ExcelApp, "") = "timedout" Then Exit Sub
-            Dim Errortext As String = ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/errors?plaintext=true", "GET", Nothing, "").Content.ReadAsStringAsync.Result
+            Dim conversionId As String = ApiConnection(XBRL_link, "/api/conversion/convert", "POST", multiContent, "").Content.ReadAsStringAsync.Result
+            If Status_loop(XBRL_link, "/api/conversion/" & conversionId & "/status", "Waiting for XBRL conversion", "Your XBRL Conversion timed out.", ExcelApp, "") = "timedout" Then Exit Sub
+            Dim Errortext As String = ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/errors?plaintext=true", "GET", Nothing, "").Content.ReadAsStringAsync.Result
             If Errortext <> "" Then
                 SaveErrors(workbook, Errortext)
                 If MsgBox(Left(Replace(Errortext, vbCrLf, vbCrLf & vbCrLf), 1000) & "Do you want to continue?", vbYesNo, "XBRL validation report - critical errors") <> vbYes Then Exit Sub
@@ -54,10 +54,10 @@ Partial Module API_Functions
                 End If
 
                 ExcelApp.StatusBar = "Saving file..."
-                Dim XBRLBytes() As Byte = ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/xbrl", "GET", Nothing, "").Content.ReadAsByteArrayAsync.Result
+                Dim XBRLBytes() As Byte = ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/xbrl", "GET", Nothing, "").Content.ReadAsByteArrayAsync.Result
                 If GetSetting("PPTools", "ProxySettings", "useWorkflow", "") <> "" Then
                     Try
-                        UploadFileToPortal(GetSetting("PPTools", "ProxySettings", "WorkflowConnectionURL", ""), XBRLBytes, Path.GetFileName(ReportFileName), Errortext = "", ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result)
+                        UploadFileToPortal(GetSetting("PPTools", "ProxySettings", "WorkflowConnectionURL", ""), XBRLBytes, Path.GetFileName(ReportFileName), Errortext = "", ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result)
                     Catch ex As Exception
                         MsgBox(ex.Message)
                     End Try
@@ -77,7 +77,7 @@ Partial Module API_Functions
                 End If
             End If
 
-            Dim htmlReport As String = ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result
+            Dim htmlReport As String = ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result
             Dim htmlFile As String = Replace(Replace(saveFile, ".xbrl", ".htm"), ".xml", ".htm")
             File.WriteAllText(htmlFile, ChangeHTMLString(htmlReport, Errortext))
             Desktop.Open(htmlFile)

@@ -14,7 +14,7 @@ Partial Module API_Functions
         Dim ExcelApp As Excel.Application = Globals.ThisAddIn.Application
         Dim workbook = ExcelApp.ActiveWorkbook
         Dim ExportToCSV As Boolean = True
-        Dim statusURL As String
+        Dim conversionId As String
         Dim resultCollection As String
         Dim Errortext As String
         Dim XBRLExcelfile As String = Environ("temp") & "\" & workbook.Name
@@ -56,11 +56,11 @@ Partial Module API_Functions
             multiContent.Add(New ByteArrayContent(FileToConvert, 0, FileToConvert.Length), "xlsx", System.IO.Path.GetFileName(XBRLExcelfile))
             ' The POST response body is the conversion id, and every later request path is built
             ' from it.
-            statusURL = ApiConnection(XBRL_link, "/api/conversion/convert", "POST", multiContent, "").Content.ReadAsStringAsync.Result
-            resultCollection = Status_loop(XBRL_link, "/api/conversion/" & statusURL & "/status", "Waiting for XBRL conversion", "Your XBRL Conversion timed out.", ExcelApp, "")
+            conversionId = ApiConnection(XBRL_link, "/api/conversion/convert", "POST", multiContent, "").Content.ReadAsStringAsync.Result
+            resultCollection = Status_loop(XBRL_link, "/api/conversion/" & conversionId & "/status", "Waiting for XBRL conversion", "Your XBRL Conversion timed out.", ExcelApp, "")
             ' Exit Sub still runs the Finally block, so the status bar and token are reset.
             If resultCollection = "timedout" Then Exit Sub
-            Errortext = ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/errors?plaintext=true", "GET", Nothing, "").Content.ReadAsStringAsync.Result
+            Errortext = ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/errors?plaintext=true", "GET", Nothing, "").Content.ReadAsStringAsync.Result
             If Errortext <> "" Then
                 ExportToCSV = False
                 SaveErrors(workbook, Errortext)
@@ -115,13 +115,13 @@ Partial Module API_Functions
                             Try
                                 ' Errortext = "" passes True only when the conversion reported no
                                 ' errors.
-                                UploadFileToPortal(GetSetting("PPTools", "ProxySettings", "WorkflowConnectionURL", ""), ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/xbrl", "GET", Nothing, "").Content.ReadAsByteArrayAsync.Result, Replace(Replace(Globals.ThisAddIn.Application.ActiveWorkbook.Name, ".xlsx", ".zip"), ".xlsm", ".zip"), Errortext = "", ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result)
+                                UploadFileToPortal(GetSetting("PPTools", "ProxySettings", "WorkflowConnectionURL", ""), ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/xbrl", "GET", Nothing, "").Content.ReadAsByteArrayAsync.Result, Replace(Replace(Globals.ThisAddIn.Application.ActiveWorkbook.Name, ".xlsx", ".zip"), ".xlsm", ".zip"), Errortext = "", ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result)
                             Catch ex As Exception
                                 MsgBox(ex.Message)
                             End Try
                         Else
                             SaveSetting("PPTagger", "Creds", "CurrentFileName", saveFile)
-                            Dim XBRLTextFile As String = System.Text.Encoding.UTF8.GetString(ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/xbrl", "GET", Nothing, "").Content.ReadAsByteArrayAsync.Result)
+                            Dim XBRLTextFile As String = System.Text.Encoding.UTF8.GetString(ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/xbrl", "GET", Nothing, "").Content.ReadAsByteArrayAsync.Result)
                             If workbook.Worksheets("General data").range("PP_Module").value = "B2P2" Then
                                 XBRLTextFile = AddSchemasAndPostParserToB2P2(XBRLTextFile, workbook)
                                 saveFile = Replace(saveFile, ".xbrl", ".xml")
@@ -178,7 +178,7 @@ Partial Module API_Functions
                     End If
                 End If
 
-                Dim htmlReport As String = ApiConnection(XBRL_link, "/api/conversion/" & statusURL & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result
+                Dim htmlReport As String = ApiConnection(XBRL_link, "/api/conversion/" & conversionId & "/report", "GET", Nothing, "").Content.ReadAsStringAsync.Result
 
                 htmlReport = ChangeHTMLString(htmlReport, Errortext)
                 ' The report is written beside the package, so "C:\R\Q1.zip" gives "C:\R\Q1.htm".

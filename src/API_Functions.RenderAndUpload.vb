@@ -192,28 +192,28 @@ Partial Module API_Functions
         Dim xbrlString As String = xbrlfile.ReadToEnd()
         xbrlfile.Close()
         Dim byteArray() As Byte = New UTF8Encoding().GetBytes(xbrlString)
-        Dim xbrlByteString As Stream = New MemoryStream(byteArray)
-        Dim xbrlstream As New XmlDocument
-        xbrlstream.Load(xbrlByteString)
+        Dim xbrlByteStream As Stream = New MemoryStream(byteArray)
+        Dim xbrldoc As New XmlDocument
+        xbrldoc.Load(xbrlByteStream)
 
 
         Dim xbrlcurrency = "EUR"
         Dim module_ As String = ""
 
-        Dim nsm As XmlNamespaceManager = GetNSString(xbrlstream)
+        Dim nsm As XmlNamespaceManager = GetNSString(xbrldoc)
         ' XPath ignores the default namespace. When instance elements are unprefixed, mapping
         ' xbrli to the same URI lets the xbrli: queries below still match.
         If nsm.DefaultNamespace = "http://www.xbrl.org/2003/instance" Then
             nsm.AddNamespace("xbrli", "http://www.xbrl.org/2003/instance")
         End If
 
-        Dim xbrlentity As String = xbrlstream.SelectSingleNode("//xbrli:identifier", nsm).InnerText
-        Dim xbrlPeriod As String = xbrlstream.SelectSingleNode("//xbrli:instant", nsm).InnerText
+        Dim xbrlentity As String = xbrldoc.SelectSingleNode("//xbrli:identifier", nsm).InnerText
+        Dim xbrlPeriod As String = xbrldoc.SelectSingleNode("//xbrli:instant", nsm).InnerText
 
         Dim idCurrency As String
         Dim currency As String = "EUR"
 
-        Dim measure As XmlNodeList = xbrlstream.SelectNodes("//xbrli:measure", nsm)
+        Dim measure As XmlNodeList = xbrldoc.SelectNodes("//xbrli:measure", nsm)
         ' If several iso4217 measures exist the last one wins. "iso4217:USD" gives "USD". Without
         ' any, currency stays "EUR".
         For Each measure_element As XmlElement In measure
@@ -229,7 +229,7 @@ Partial Module API_Functions
 
         ' Only SII and DNB files set a module. For other kinds PP_Module is left as it was.
         If GlobalVariables.FileKind = "SII" Or GlobalVariables.FileKind = "DNB" Then
-            module_ = UCase(Path.GetFileNameWithoutExtension(xbrlstream.SelectSingleNode("//link:schemaRef", nsm).Attributes("xlink:href").Value))
+            module_ = UCase(Path.GetFileNameWithoutExtension(xbrldoc.SelectSingleNode("//link:schemaRef", nsm).Attributes("xlink:href").Value))
             Dim row_ As Long
             ' Match with 0 is an exact lookup in the column right of Modules and returns a 1-based
             ' position. That position reads the display name from Modules itself. Without a match,

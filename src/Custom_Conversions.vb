@@ -1144,8 +1144,8 @@ Module Custom_Conversions
         Dim measurecontexts = measurereflist.Select(Function(x) contextrefs.First(Function(y) y.Attribute("id").Value = x.Attribute("contextRef")?.Value)).ToList
         Dim unitnodes = xdoc.Descendants.Where(Function(x) x.Name.LocalName = "unit")
         Dim measureunitnames = extnodes.Select(Function(x) x.Value.Split(":").Last).Distinct
-        Dim rootunitrefname = unitnodes.FirstOrDefault
-        If rootunitrefname Is Nothing Then
+        Dim firstunit = unitnodes.FirstOrDefault
+        If firstunit Is Nothing Then
             ' XDocument.ToString leaves out the XML declaration, here and at the end.
             Return xdoc.ToString
         End If
@@ -1162,7 +1162,7 @@ Module Custom_Conversions
             ' example iso4217:EUR for EUR.
             If unitnodes.Any(Function(x) x.Value.Split(":").Last = msunit) Then
             Else
-                rootunitrefname.AddBeforeSelf(New System.Xml.Linq.XElement(XElement.Parse("<xbrli:unit xmlns:xbrli=""http://www.xbrl.org/2003/instance"" id=""" & msunit & """><xbrli:measure xmlns:xbrli=""http://www.xbrl.org/2003/instance"">iso4217:" & msunit & "</xbrli:measure></xbrli:unit>")))
+                firstunit.AddBeforeSelf(New System.Xml.Linq.XElement(XElement.Parse("<xbrli:unit xmlns:xbrli=""http://www.xbrl.org/2003/instance"" id=""" & msunit & """><xbrli:measure xmlns:xbrli=""http://www.xbrl.org/2003/instance"">iso4217:" & msunit & "</xbrli:measure></xbrli:unit>")))
                 ' Contains matches the code anywhere in the fact's text, not only after the colon.
                 For Each ei In extnodes.Where(Function(x) x.Value.Contains(msunit))
                     Dim contextdims = contextrefs.First(Function(x) x.Attribute("id").Value = ei.Attribute("contextRef")?.Value)

@@ -475,7 +475,7 @@ Finally1:
         Dim rangelb As String
         Dim dimrow As Long = CInt(Split(Split(tag, "{")(1), "}")(0))
         rangelb = ws.Range(ws.Cells(i, w), ws.Cells(i, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find(tag).Offset(0, 1).Value
-        Dim EndRow As Integer = CInt(Split(Split(rangelb, "{")(1), "}")(0))
+        Dim StartCol As Integer = CInt(Split(Split(rangelb, "{")(1), "}")(0))
 
         Dim EndCol As Integer
         Dim addfinds As String
@@ -488,7 +488,7 @@ Finally1:
         addfinds = ws.Range(ws.Cells(r, w), ws.Cells(r, Math.Min(ws.UsedRange.Columns.Count + 4, ws.Columns.Count))).Find("/" & Split(tag, "@")(0)).Offset(0, 1).Value
         If InStr(1, addfinds, "{") = 0 Then
             ' Without braces beside the closing marker, the block ends at its start column.
-            EndCol = EndRow
+            EndCol = StartCol
         Else
             EndCol = CInt(Split(Split(addfinds, "{")(1), "}")(0))
         End If
@@ -496,7 +496,7 @@ Finally1:
         Dim c As Long
         Dim r1 As Long
         Dim result As TableRange
-        If EndRow <> dimrow Then
+        If StartCol <> dimrow Then
             r1 = i
             ' Skips header rows until one holds a code that is numeric once ER, EC, R, C and Z are
             ' removed; for example "R0010" becomes "0010". The scan stops at the row above the
@@ -510,7 +510,7 @@ Finally1:
             r1 = i + 1
             result.rowRange = Nothing
         End If
-        c = EndRow
+        c = StartCol
 
         ' Leading blank header cells are skipped, but the last two columns are always kept.
         Do While CStr(ws.Cells(i, c).value) = "" And c < EndCol - 1
