@@ -203,9 +203,6 @@ ErrorHandler:
 					n.RefersTo = ws.Range(TagArray(h) & ".TD").Resize(ws.Range(TagArray(h) & ".TD").Rows.Count, ws.Range(TagArray(h) & ".TD").Columns.Count + CInt(Ln))
 				End If
 			Next
-83:
-84:
-9:
 10:
 			For Ck_end = 1 To CInt(Ln)
 				' Cc_0_row is one past the last used row after the loop above, so this covers
