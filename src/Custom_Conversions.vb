@@ -638,8 +638,8 @@ Module Custom_Conversions
                         endrowcode = 0
                         Try
                             Do While foundCurrency = False
-                                datacell = xlsheet.UsedRange.Find("/DIM*", xlsheet.Cells(endrowcode + 1, 1), , Excel.XlLookAt.xlPart, , Excel.XlSearchDirection.xlNext)
-                                datacellend = xlsheet.UsedRange.Find("//DIM", xlsheet.Cells(endrowcode + 1, 1), , , , Excel.XlSearchDirection.xlNext)
+                                datacell = xlsheet.UsedRange.Find("/DIM*", xlsheet.Cells(endrowcode + 1, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
+                                datacellend = xlsheet.UsedRange.Find("//DIM", xlsheet.Cells(endrowcode + 1, 1), , , Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
                                 ' Find wraps round after the last /DIM block, so a hit at or above
                                 ' the previous end row ends the search without a match.
                                 If datacell.Row > endrowcode Then
@@ -668,8 +668,8 @@ Module Custom_Conversions
                         End Try
                     End If
                     If foundCurrency Then
-                        datacell = xlsheet.UsedRange.Find("/DATA*", xlsheet.Cells(tablerangestart, 1), , Excel.XlLookAt.xlPart, , Excel.XlSearchDirection.xlNext)
-                        datacellend = xlsheet.UsedRange.Find("//DATA", xlsheet.Cells(tablerangestart, 1), , , , Excel.XlSearchDirection.xlNext)
+                        datacell = xlsheet.UsedRange.Find("/DATA*", xlsheet.Cells(tablerangestart, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
+                        datacellend = xlsheet.UsedRange.Find("//DATA", xlsheet.Cells(tablerangestart, 1), , , Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
                         If datacell IsNot Nothing And datacell.Row > tablerangestart Then
                             tablerange = GetXMLRange(datacell, datacellend, xlsheet, False)
                         End If
@@ -679,22 +679,22 @@ Module Custom_Conversions
                         ' block is then copied one row below that, and its CUR and CBRK values are
                         ' set.
                         tablerangestart = 1
-                        datacell = xlsheet.UsedRange.Find("/DATA*", xlsheet.Cells(tablerangestart, 1), , Excel.XlLookAt.xlPart, , Excel.XlSearchDirection.xlNext)
-                        datacellend = xlsheet.UsedRange.Find("//DATA", xlsheet.Cells(tablerangestart, 1), , , , Excel.XlSearchDirection.xlNext)
+                        datacell = xlsheet.UsedRange.Find("/DATA*", xlsheet.Cells(tablerangestart, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
+                        datacellend = xlsheet.UsedRange.Find("//DATA", xlsheet.Cells(tablerangestart, 1), , , Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
                         ' Rows.Count is used as a row number here. It equals the last used row
                         ' only when the used range starts in row 1.
                         tablerangestart = xlsheet.UsedRange.Rows.Count
                         xlsheet.Range(xlsheet.Cells(datacell.Row, 1), datacellend).Copy(xlsheet.UsedRange.Cells(xlsheet.UsedRange.Rows.Count, 1).offset(5, 0))
-                        datacell = xlsheet.UsedRange.Find("/DATA*", xlsheet.Cells(tablerangestart, 1), , Excel.XlLookAt.xlPart, , Excel.XlSearchDirection.xlNext)
-                        datacellend = xlsheet.UsedRange.Find("//DATA", xlsheet.Cells(tablerangestart, 1), , , , Excel.XlSearchDirection.xlNext)
+                        datacell = xlsheet.UsedRange.Find("/DATA*", xlsheet.Cells(tablerangestart, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
+                        datacellend = xlsheet.UsedRange.Find("//DATA", xlsheet.Cells(tablerangestart, 1), , , Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
                         tablerange = GetXMLRange(datacell, datacellend, xlsheet, True)
                         tablerangestart = 0
-                        datacell = xlsheet.UsedRange.Find("/DIM*", xlsheet.Cells(tablerangestart + 1, 1), , Excel.XlLookAt.xlPart, , Excel.XlSearchDirection.xlNext)
-                        datacellend = xlsheet.UsedRange.Find("//DIM", xlsheet.Cells(tablerangestart + 1, 1), , , , Excel.XlSearchDirection.xlNext)
+                        datacell = xlsheet.UsedRange.Find("/DIM*", xlsheet.Cells(tablerangestart + 1, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
+                        datacellend = xlsheet.UsedRange.Find("//DIM", xlsheet.Cells(tablerangestart + 1, 1), , , Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
                         tablerangestart = xlsheet.UsedRange.Rows.Count
                         xlsheet.Range(xlsheet.Cells(datacell.Row, 1), datacellend).Copy(xlsheet.UsedRange.Cells(xlsheet.UsedRange.Rows.Count, 1).offset(1, 0))
-                        datacell = xlsheet.UsedRange.Find("/DIM*", xlsheet.Cells(tablerangestart + 1, 1), , Excel.XlLookAt.xlPart, , Excel.XlSearchDirection.xlNext)
-                        datacellend = xlsheet.UsedRange.Find("//DIM", xlsheet.Cells(tablerangestart + 1, 1), , , , Excel.XlSearchDirection.xlNext)
+                        datacell = xlsheet.UsedRange.Find("/DIM*", xlsheet.Cells(tablerangestart + 1, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
+                        datacellend = xlsheet.UsedRange.Find("//DIM", xlsheet.Cells(tablerangestart + 1, 1), , , Excel.XlSearchOrder.xlByRows, Excel.XlSearchDirection.xlNext)
 
                         startrowcode = datacell.Row
                         endrowcode = datacellend.Row
@@ -1022,14 +1022,14 @@ Module Custom_Conversions
             lastdata = 0
             Do While i < ws.usedrange.rows.count
                 Try
-                    datacell = ws.UsedRange.Find("/DIM*", ws.Cells(i + 1, 1), , Excel.XlLookAt.xlPart)
-                    datacellend = ws.UsedRange.Find("//DIM", ws.Cells(i + 1, 1))
+                    datacell = ws.UsedRange.Find("/DIM*", ws.Cells(i + 1, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows)
+                    datacellend = ws.UsedRange.Find("//DIM", ws.Cells(i + 1, 1), , , Excel.XlSearchOrder.xlByRows)
                     ' Same wrap-round check as in GetTaggedData: a /DIM hit not below the last
                     ' block means the sheet has no more blocks.
                     If datacell.Row > lastdata Then
                         lastdata = datacellend.Row
-                        datacell = ws.UsedRange.Find("/DATA*", ws.Cells(i, 1), , Excel.XlLookAt.xlPart)
-                        datacellend = ws.UsedRange.Find("//DATA", ws.Cells(i, 1))
+                        datacell = ws.UsedRange.Find("/DATA*", ws.Cells(i, 1), , Excel.XlLookAt.xlPart, Excel.XlSearchOrder.xlByRows)
+                        datacellend = ws.UsedRange.Find("//DATA", ws.Cells(i, 1), , , Excel.XlSearchOrder.xlByRows)
                         If datacell IsNot Nothing And datacell.Row > i Then
                             ' Called for its clearing; the returned range is not used.
                             GetXMLRange(datacell, datacellend, ws, True)

@@ -335,13 +335,13 @@ Partial Public Class WorkbookTests
 
     ''' <summary>
     ''' Presses Import data on wb with the lines as the text file, answering the question to clear
-    ''' first. Excel keeps the last search's order, which the import's searches leave out: a user's
-    ''' search by rows comes first.
+    ''' first. Excel keeps the last search's order for a search that leaves it out: a search by
+    ''' columns comes first, as a template import leaves it.
     ''' </summary>
     Private Sub ImportData(wb As Excel.Workbook, clear As Boolean, ParamArray lines() As String)
         Dim txt = Path.Combine(addIn.Folder, "data.txt")
         File.WriteAllLines(txt, lines)
-        wb.Sheets("T1").UsedRange.Find("T1", LookIn:=Excel.XlFindLookIn.xlValues, LookAt:=Excel.XlLookAt.xlPart, SearchOrder:=Excel.XlSearchOrder.xlByRows)
+        wb.Sheets("T1").UsedRange.Find("T1", LookIn:=Excel.XlFindLookIn.xlValues, LookAt:=Excel.XlLookAt.xlPart, SearchOrder:=Excel.XlSearchOrder.xlByColumns)
         Dialogs.Answer(Dialogs.Click(If(clear, "Yes", "No")), Dialogs.ChooseFile(txt), Dialogs.Click("OK"))
         addIn.Ribbon.TXTImport.PerformClick()
         Assert.Contains("Importing finished.", Dialogs.Said())
@@ -372,9 +372,11 @@ Partial Public Class WorkbookTests
     Public Sub ImportDataClearsFirstWhenAsked()
         Dim wb = addIn.Open(SchemaA(Path.Combine(addIn.Folder, "ClearFirst.xlsx")))
         Try
-            ImportData(wb, True, "T1,EUR,,,010,100,9")
             Dim t = wb.Sheets("T1")
+            t.Range("C14").Value = 3 ' in the second block, which is cleared too
+            ImportData(wb, True, "T1,EUR,,,010,100,9")
             Assert.Equal(New Object() {9.0, Nothing, Nothing, Nothing, Nothing, 9.0}, Flat(t.Range("C4:D6")))
+            Assert.Null(t.Range("C14").Value)
             Assert.Equal("=C4+C5", t.Range("D6").Formula)
         Finally
             wb.Close(False)
