@@ -18,7 +18,10 @@ Public Module Templates
             put(18, "PP_Currency", "EUR")
             put(20, "PP_Taxonomy", "SII 2.4.0")
             put(22, "PP_Module", "Quarterly Solo")
-            put(24, "rVersion", "1.0")
+            ' As in the example template, the version is kept in a hidden column.
+            g.Cell("H24").SetValue("1.0")
+            g.NamedRanges.Add("rVersion", g.Range("H24"))
+            g.Column("H").Hide()
             g.Cell("F14").Value = "Annual Solo" : g.Cell("G14").Value = "ARS"
             g.Cell("F15").Value = "Quarterly Solo" : g.Cell("G15").Value = "QRS"
             g.NamedRanges.Add("Modules", g.Range("F14:F15"))

@@ -43,28 +43,15 @@ Partial Public Class WorkbookTests
         End Try
     End Sub
 
-    ''' <summary>
-    ''' A template of the given version: rVersion in a hidden column, as template cells that
-    ''' copying General data leaves alone are.
-    ''' </summary>
-    Private Shared Function Versioned(version As String, Optional more As Action(Of XLWorkbook) = Nothing) As Action(Of XLWorkbook)
-        Return Sub(wb)
-                   Dim g = wb.Worksheet("General data")
-                   g.NamedRanges.Delete("rVersion")
-                   g.Cell("D24").Clear()
-                   g.Cell("H24").SetValue(version)
-                   g.NamedRanges.Add("rVersion", g.Range("H24"))
-                   g.Column("H").Hide()
-                   If more IsNot Nothing Then more(wb)
-               End Sub
-    End Function
-
     ''' <summary>Puts versionmanager.xml on the download site, naming Template-1.1.xlsx beside it for SII 2.4.0.</summary>
     Private Function VersionManager(version As String) As String
         Dim dir = Directory.CreateDirectory(Path.Combine(addIn.Site, "templates")).FullName
         Dim file = Path.Combine(dir, "versionmanager.xml")
         IO.File.WriteAllText(file, "<files><file taxonomy=""SII 2.4.0"" href=""" & addIn.Url & "/downloads/templates/Template-1.1.xlsx"">" & version & "</file></files>")
-        Templates.Template(Path.Combine(dir, "Template-1.1.xlsx"), Versioned("1.1", Sub(wb) wb.Worksheet("Index").Cell("B4").Value = "S.06.02"))
+        Templates.Template(Path.Combine(dir, "Template-1.1.xlsx"), Sub(wb)
+                                                                       wb.Worksheet("General data").Cell("H24").SetValue("1.1")
+                                                                       wb.Worksheet("Index").Cell("B4").Value = "S.06.02"
+                                                                   End Sub)
         Return file
     End Function
 
@@ -72,11 +59,13 @@ Partial Public Class WorkbookTests
     Public Sub CheckForUpdatesMovesTheDataIntoTheNewerTemplate()
         Dim manager = VersionManager("1.1")
         Dim name = Path.Combine(addIn.Folder, "Book.xlsx")
-        Dim book = addIn.Open(Templates.Template(name, Versioned("1.0", Sub(wb)
-                                                                           wb.Worksheet("General data").Cell("D14").Value = "OLD-LEI"
-                                                                           wb.Worksheet("S.02.01").Cell("C6").Value = 4242
-                                                                       End Sub)))
+        Dim book = addIn.Open(Templates.Template(name))
         Try
+            ' The data comes by Import values, which leaves the version in its hidden cell alone.
+            ImportExcel(addIn.Ribbon.ImportXLSValues, False, Dialogs.ChooseFile(Source("Filled.xlsx", Sub(wb)
+                                                                                                          wb.Worksheet("General data").Cell("D14").Value = "OLD-LEI"
+                                                                                                          wb.Worksheet("S.02.01").Cell("C6").Value = 4242
+                                                                                                      End Sub)))
             Dialogs.Answer(Dialogs.Click("Yes"), Dialogs.Click("OK"))
             addIn.Ribbon.CheckForUpdates.PerformClick()
 
@@ -106,7 +95,7 @@ Partial Public Class WorkbookTests
     <Fact>
     Public Sub CheckForUpdatesSaysWhenThereAreNoneAndWhenTheCheckFails()
         Dim manager = VersionManager("1.0")
-        Dim book = addIn.Open(Templates.Template(Path.Combine(addIn.Folder, "Current.xlsx"), Versioned("1.0")))
+        Dim book = addIn.Open(Templates.Template(Path.Combine(addIn.Folder, "Current.xlsx")))
         Try
             Dialogs.Answer(Dialogs.Click("OK"))
             addIn.Ribbon.CheckForUpdates.PerformClick()
