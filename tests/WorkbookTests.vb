@@ -373,7 +373,8 @@ Partial Public Class WorkbookTests
         Dim wb = addIn.Open(SchemaA(Path.Combine(addIn.Folder, "ClearFirst.xlsx")))
         Try
             Dim t = wb.Sheets("T1")
-            t.Range("C14").Value = 3 ' in the second block, which is cleared too
+            ' A value in the second block, which clearing must reach too.
+            t.Range("C14").Value = 3
             ImportData(wb, True, "T1,EUR,,,010,100,9")
             Assert.Equal(New Object() {9.0, Nothing, Nothing, Nothing, Nothing, 9.0}, Flat(t.Range("C4:D6")))
             Assert.Null(t.Range("C14").Value)
